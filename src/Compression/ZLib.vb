@@ -1,0 +1,23 @@
+Imports System.Runtime.InteropServices
+
+Namespace Compression
+  Public Class ZLib
+
+#Region "Imports"
+    <DllImport("zlib.dll", CallingConvention:=CallingConvention.Cdecl)> _
+    Private Shared Function uncompress(ByVal p0() As Byte, ByRef p1 As Integer, ByVal p2() As Byte, ByVal p3 As Integer) As Integer
+    End Function
+
+#End Region
+
+    Public Shared Function Decompress(ByVal source() As Byte, ByVal originalLength As Integer) As Byte()
+
+      Dim buffer(originalLength - 1) As Byte
+      ZLib.uncompress(buffer, originalLength, source, source.Length)
+      Return buffer
+
+    End Function
+
+  End Class
+
+End Namespace

@@ -1,0 +1,56 @@
+Imports System.Security.Cryptography
+Imports Chilkat
+
+Namespace Cryptography
+  Public Class RC4Crypto
+    Implements IDisposable
+
+#Region "Variables"
+    Private ReadOnly myDerivedBytes As Rfc2898DeriveBytes
+    Private ReadOnly myDerivedBytesSalt As Byte()
+    Private ReadOnly myCrypt2 As Crypt2
+    Private mykeySize As Integer
+    Private disposed As Boolean
+
+#End Region
+
+#Region "Properties"
+    Public Property KeySize As Integer
+      Get
+        Return Me.mykeySize
+      End Get
+      Set(value As Integer)
+        Me.mykeySize = value
+      End Set
+    End Property
+
+#End Region
+
+#Region "Methods"
+    Public Function EncryptBytes(buffer() As Byte) As Byte()
+      Return Me.myCrypt2.EncryptBytes(buffer)
+    End Function
+
+    Public Function DecryptBytes(buffer() As Byte) As Byte()
+      Return Me.myCrypt2.DecryptBytes(buffer)
+    End Function
+
+    Protected Overridable Sub Dispose(ByVal disposing As Boolean)
+      If Not Me.disposed Then
+        If disposing Then
+          Me.myCrypt2.Dispose()
+          If Not Me.myDerivedBytes Is Nothing Then Me.myDerivedBytes.Dispose()
+        End If
+      End If
+      Me.disposed = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      Me.Dispose(True)
+      GC.SuppressFinalize(Me)
+    End Sub
+
+#End Region
+
+  End Class
+End Namespace

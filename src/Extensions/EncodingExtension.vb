@@ -1,0 +1,45 @@
+Imports System.Runtime.CompilerServices
+Imports System.Text
+
+Namespace Extensions
+
+    <HideModuleName()> _
+    Public Module EncodingExtension
+
+        ''' <summary>
+        ''' Returns string without the UTF-8 (BOM) preamble, if present.
+        ''' </summary>
+        ''' <param name="e"></param>
+        ''' <param name="bytes">Data that may or may not have a UTF-8 preamble.</param>
+        ''' <returns>Result without preamble.</returns>
+        <Extension()>
+        Public Function GetStringWithoutPreamble(e As Encoding, bytes As Byte()) As String
+
+            If bytes Is Nothing Then
+                Return String.Empty
+            End If
+
+            Dim preamble() As Byte = e.GetPreamble
+            ' For UTF-8 the preamble is 3 bytes. An encoding with no preamble gives 0, so every
+            ' byte is decoded.
+            Dim length1 As Integer = preamble.Length
+            Dim length2 As Integer = bytes.Length
+
+            ' __ Nothing after preamble
+
+            If length2 <= length1 Then
+                Return String.Empty
+            End If
+
+            ' For example, 10 bytes under UTF-8 leaves a 7-byte result.
+            Dim result As Byte() = New Byte(length2 - length1 - 1) {}
+
+            Array.Copy(bytes, preamble.Length, result, 0, length2 - length1)
+
+            Return e.GetString(result)
+
+        End Function
+
+    End Module
+
+End Namespace
