@@ -147,9 +147,9 @@ Public Class GuidInformation
                 ' Bytes 0–7 read little-endian give time_low, time_mid and time_hi_and_version
                 ' in order. The mask is 2^60-1, which drops the 4 version bits and leaves the
                 ' 60-bit timestamp.
-                Me.split.Time = DateConverter.FromGregorianTime((BitConverter.ToInt64(value, 0) And 1152921504606846975L))
+                Me.split.Time = DateConverter.FromGregorianTime((System.BitConverter.ToInt64(value, 0) And 1152921504606846975L))
                 ' Bytes 10–15 as hyphenated hex, for example "00-1A-2B-3C-4D-5E".
-                Me.split.Node = BitConverter.ToString(value, 10, 6)
+                Me.split.Node = System.BitConverter.ToString(value, 10, 6)
                 ' The low bit of the first node byte is the multicast flag.
                 Me.split.Multicast = ((value(10) And 1) <> 0)
             End If

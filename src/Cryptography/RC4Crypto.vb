@@ -1,5 +1,5 @@
 Imports System.Security.Cryptography
-Imports Chilkat
+
 
 Namespace Cryptography
   Public Class RC4Crypto
@@ -8,7 +8,7 @@ Namespace Cryptography
 #Region "Variables"
     Private ReadOnly myDerivedBytes As Rfc2898DeriveBytes
     Private ReadOnly myDerivedBytesSalt As Byte()
-    Private ReadOnly myCrypt2 As Crypt2
+    Private ReadOnly myCrypt2 As RC4Managed
     Private mykeySize As Integer
     Private disposed As Boolean
 

@@ -1,3 +1,5 @@
+Imports DiscUtils.Streams
+
 Namespace DiscUtils
 
 

@@ -1,3 +1,5 @@
+Imports DiscUtils.Streams
+
 Imports System.IO
 Imports System.Runtime.InteropServices
 

@@ -455,7 +455,7 @@ Namespace Extensions
             b(1) = br.ReadByte
             b(0) = br.ReadByte
 
-            Return BitConverter.ToSingle(b, 0)
+            Return System.BitConverter.ToSingle(b, 0)
 
         End Function
 
@@ -473,7 +473,7 @@ Namespace Extensions
             b(1) = br.ReadByte
             b(0) = br.ReadByte
 
-            Return BitConverter.ToDouble(b, 0)
+            Return System.BitConverter.ToDouble(b, 0)
 
         End Function
 

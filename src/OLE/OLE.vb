@@ -762,7 +762,7 @@ Namespace OLE
         '''     Reads the content of the <see cref="PropertySetStore">PropertySetStore</see> from an array of <see cref="Byte">bytes</see>.
         ''' </summary>
         ''' <param name="buffer">An array of <see cref="Byte">Bytes</see> buffer from which to read.</param>
-        Public Sub ReadFrom(ByVal buffer As Byte()) Implements IBinaryReadable.ReadFrom
+        Public Sub ReadFrom(ByVal buffer As Byte())
             ' Both a null and an empty buffer throw ArgumentNullException.
             If buffer.IsNullOrEmpty Then Throw New ArgumentNullException("buffer")
 
@@ -789,7 +789,7 @@ Namespace OLE
         '''     Reads the content of the <see cref="PropertySetStore">PropertySetStore</see> from a <see cref="Stream">Stream</see>.
         ''' </summary>
         ''' <param name="stream">The stream instance instancing the data.</param>
-        Public Sub ReadFrom(ByVal stream As System.IO.Stream) Implements IBinaryReadable.ReadFrom
+        Public Sub ReadFrom(ByVal stream As System.IO.Stream)
             If stream Is Nothing Then Throw New ArgumentNullException("stream")
             stream.Seek(0, SeekOrigin.Begin)
 

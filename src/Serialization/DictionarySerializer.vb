@@ -113,7 +113,7 @@ Namespace Serialization
 			If buffer.IsNullOrEmpty OrElse buffer.Length < 4 Then
 				Return DictionaryType.Unknown
 			End If
-			Return CType(BitConverter.ToInt32(buffer, 0), DictionaryType)
+			Return CType(System.BitConverter.ToInt32(buffer, 0), DictionaryType)
 		End Function
 
 		''' <summary>

@@ -1165,7 +1165,7 @@ Public Class Ex01Stream
     blockLength = _lastBlockSize
    End If
    data = New Byte(blockLength - 1) {}
-   Dim pattern() As Byte = BitConverter.GetBytes(tableEntry.ChunkDataOffset)
+   Dim pattern() As Byte = System.BitConverter.GetBytes(tableEntry.ChunkDataOffset)
    For patternOffset = 0 To blockLength - 1 Step 8
     Buffer.BlockCopy(pattern, 0, data, patternOffset, 8)
    Next patternOffset
