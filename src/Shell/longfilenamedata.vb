@@ -95,7 +95,7 @@ Public Class LongFileNameData
             '** offset mismatch fix
             Select Case m_Version
                 Case 3
-                    reader.BaseStream.Seek(offset + 42, SeekOrigin.Begin)
+                    reader.BaseStream.Seek(offset + 18, SeekOrigin.Begin)
                 Case 7
                     reader.BaseStream.Seek(offset + 36, SeekOrigin.Begin)
                 Case 8
