@@ -521,7 +521,7 @@ Namespace Extensions
         <Extension()>
         Public Function GetVarIntStartOffset(br As BinaryReader, lastByteOffset As Long) As Long
 
-            If lastByteOffset < 0 OrElse lastByteOffset > br.BaseStream.Length Then
+            If lastByteOffset < 0 OrElse lastByteOffset >= br.BaseStream.Length Then
                 Return -1
             End If
 

@@ -227,7 +227,7 @@ Namespace Extensions
         Public Function ToByteString(inbuffer As Byte()) As String
 
             ' Produces uppercase hex pairs joined by hyphens, for example {1, 255} gives "01-FF".
-            Return BitConverter.ToString(inbuffer)
+            Return System.BitConverter.ToString(inbuffer)
 
         End Function
 

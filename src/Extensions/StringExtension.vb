@@ -190,7 +190,7 @@ Namespace Extensions
 				hash = md5.ComputeHash(encodedBytes)
 			End Using
 			' Uppercase hex pairs joined by hyphens: 16 bytes give a 47-character string.
-			Return BitConverter.ToString(hash)
+			Return System.BitConverter.ToString(hash)
 		End Function
 		' -----------------------------------------------------------------------------------------------
 		<Extension>
