@@ -14,6 +14,14 @@ Namespace Cryptography
 #End Region
 
 #Region "Init"
+    Public Sub New(ByVal password As String)
+      myDerivedBytesSalt = My.Resources.Salt_3
+      myDerivedBytes = New Rfc2898DeriveBytes(password, myDerivedBytesSalt)
+      myAesCryptoServiceProvider = New AesCryptoServiceProvider()
+      myAesCryptoServiceProvider.Key = myDerivedBytes.GetBytes(myAesCryptoServiceProvider.KeySize \ 8)
+      myAesCryptoServiceProvider.IV = myDerivedBytes.GetBytes(myAesCryptoServiceProvider.BlockSize \ 8)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
       Me.Dispose(True)
       GC.SuppressFinalize(Me)
@@ -54,7 +62,7 @@ Namespace Cryptography
         Using _cryptoStream As CryptoStream = New CryptoStream(_encryptedStream, myAesCryptoServiceProvider.CreateDecryptor(), CryptoStreamMode.Read)
           ReDim _decryptedBytes(_encryptedStream.Length - 1)
           Try
-            _cryptoStream.Read(_decryptedBytes, 0, CInt(_encryptedStream.Length))
+            ReDim Preserve _decryptedBytes(_cryptoStream.Read(_decryptedBytes, 0, CInt(_encryptedStream.Length)) - 1)
           Catch cex As CryptographicException
             Throw
           End Try

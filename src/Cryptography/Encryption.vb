@@ -323,6 +323,9 @@ Namespace Cryptography
 
             End If
 
+            ' Each call transforms a whole buffer, so the Sbox starts again from the key.
+            initialize()
+
             Dim x As Integer = 0
             Dim y As Integer = 0
             Dim z As Integer = 0
@@ -340,7 +343,7 @@ Namespace Cryptography
                 Sbox(x) = Sbox(y)
                 Sbox(y) = tmp
 
-                z = (Sbox(x) + Sbox(y)) Mod 256
+                z = (CInt(Sbox(x)) + Sbox(y)) Mod 256
 
                 output(i) = CByte(input(i) Xor Sbox(z))
 
@@ -455,7 +458,7 @@ Namespace Cryptography
                 ReDim outBuf(CInt(MemStream.Length - 1))
 
                 Try
-                    TripleStream.Read(outBuf, 0, CInt(MemStream.Length))
+                    ReDim Preserve outBuf(TripleStream.Read(outBuf, 0, CInt(MemStream.Length)) - 1)
 
                 Catch ex As CryptographicException
                     Throw

@@ -14,6 +14,16 @@ Namespace Cryptography
 
 #End Region
 
+#Region "Init"
+    Public Sub New(ByVal password As String, ByVal keySize As Integer)
+      Me.mykeySize = keySize
+      myDerivedBytesSalt = My.Resources.Salt_4
+      myDerivedBytes = New Rfc2898DeriveBytes(password, myDerivedBytesSalt)
+      myCrypt2 = New RC4Managed(myDerivedBytes.GetBytes(Me.mykeySize \ 8))
+    End Sub
+
+#End Region
+
 #Region "Properties"
     Public Property KeySize As Integer
       Get

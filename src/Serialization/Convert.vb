@@ -22,7 +22,7 @@ Namespace Serialization
 			If String.IsNullOrEmpty(value) Then
 				Return Color.White
 			End If
-			Dim a As String() = value.Split(","c)
+			Dim a As String() = value.Split("|"c)
 			Dim rv As Color = Color.White
 			Try
 				rv = Color.FromArgb(CInt(a(0)), CInt(a(1)), CInt(a(2)), CInt(a(3)))
