@@ -685,7 +685,7 @@ Namespace SourceUtils
                 Case SeekOrigin.Current
                     absIndex = chunkStartOffset + chunkReadOffset + offset
                 Case SeekOrigin.End
-                    absIndex = dataLength + offset - 1
+                    absIndex = dataLength + offset
             End Select
 
             If absIndex < 0 Then
@@ -1026,9 +1026,9 @@ Namespace SourceUtils
             Dim ext As String = Path.GetExtension(currentSegmentFile).ToLowerInvariant()
             ' Get the image type from the file extension
             Select Case ext
-                Case ".ew1"
+                Case ".e01"
                     imageExt = ImageType.ExpertWitness
-                Case ".e00"
+                Case ".s01"
                     imageExt = ImageType.Smart
                 Case ".l01"
                     imageExt = ImageType.LogicalEvidence
@@ -1350,7 +1350,7 @@ Namespace SourceUtils
                     Case "date"
                         Dim timeSpan As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
                         If Not String.IsNullOrEmpty(timeSpan) Then
-                            If timeSpan.Contains("-") Then
+                            If timeSpan.Contains(" ") Then
                                 acquisition.DateAcquired = CreateDateFromString(timeSpan)
                             Else
                                 ' unix timespan
@@ -1365,7 +1365,7 @@ Namespace SourceUtils
                     Case "sdate"
                         Dim timeSpan As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
                         If Not String.IsNullOrEmpty(timeSpan) Then
-                            If timeSpan.Contains("-") Then
+                            If timeSpan.Contains(" ") Then
                                 acquisition.DateSystem = CreateDateFromString(timeSpan)
                             Else
                                 ' unix timespan
@@ -1568,8 +1568,8 @@ Namespace SourceUtils
                 Return Nothing
             End If
 
-            ' Tag 5, type Folder subobjects
-            If fileObjectList.FileObjects.Count = 5 AndAlso fileObjectList.FileObjects(4).Tag = "5" Then
+            ' Fifth category: entry, the file entries
+            If fileObjectList.FileObjects.Count = 5 AndAlso fileObjectList.FileObjects(4).Tag = "entry" Then
                 Dim index As Integer
                 Dim value As String
                 For i As Integer = 0 To fileObjectList.FileObjects(4).RecordFileObjects.Count - 1
