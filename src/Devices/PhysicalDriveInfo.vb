@@ -207,7 +207,7 @@ Namespace Devices
             Dim vInfo As String
             Dim rInfo As String
 
-            deviceInfo = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum", False)
+            deviceInfo = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\disk\Enum", False)
             If (deviceInfo IsNot Nothing) Then
                 ' The value is looked up by Name, the drive index as text. Without it, DriveType
                 ' is Unknown and all details stay empty.
