@@ -63,7 +63,7 @@ Public Class DebugHelper
         ' 100 and count 16 reads bytes 84..103 (20 bytes) and writes "0A 1B ...:100". An
         ' offset smaller than count seeks before the stream start and throws.
         br.BaseStream.Seek(offset - count, SeekOrigin.Begin)
-        sb = (BitConverter.ToString(br.ReadBytes(count + 4)).Replace("-"c, " "c)) & ":" & offset
+        sb = (System.BitConverter.ToString(br.ReadBytes(count + 4)).Replace("-"c, " "c)) & ":" & offset
         Using writer As StreamWriter = File.AppendText(outFile)
             writer.WriteLine(sb)
         End Using

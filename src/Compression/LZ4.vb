@@ -8,8 +8,8 @@ Public Class LZ4
   ''' These tables are indexed by match offset 0 to 7. They shift the match position after the first
   ''' four bytes so that a short offset keeps repeating its pattern.
   ''' </summary>
-  Private Shared ReadOnly Inc32table() As Int32 = {0, 1, 2, 1, 0, 4, 4, 4}
-  Private Shared ReadOnly Dec64table() As Int32 = {0, 0, 0, CInt(&HFFFFFFFF), 4, 4, 4, 4}
+  Private Shared ReadOnly Inc32table() As Int32 = {0, 3, 2, 3, 0, 0, 0, 0}
+  Private Shared ReadOnly Dec64table() As Int32 = {0, 0, 0, CInt(&HFFFFFFFF), 0, 1, 2, 3}
 
   ''' <summary>
   ''' Offset bytes &amp;H34, &amp;H12 are read as &amp;H1234.

@@ -101,11 +101,11 @@ Namespace DiscUtils
 		End Function
 
 		Public Shared Function ToInt32LittleEndian(ByVal buffer As Byte(), ByVal offset As Integer) As Integer
-			Return CInt(Utilities.ToUInt32LittleEndian(buffer, offset))
+			Return System.BitConverter.ToInt32(System.BitConverter.GetBytes(Utilities.ToUInt32LittleEndian(buffer, offset)), 0)
 		End Function
 
 		Public Shared Function ToInt64LittleEndian(ByVal buffer As Byte(), ByVal offset As Integer) As Long
-			Return CLng(Utilities.ToUInt64LittleEndian(buffer, offset))
+			Return System.BitConverter.ToInt64(System.BitConverter.GetBytes(Utilities.ToUInt64LittleEndian(buffer, offset)), 0)
 		End Function
 
 		Public Shared Function ToUInt16LittleEndian(ByVal buffer As Byte(), ByVal offset As Integer) As UShort
