@@ -107,6 +107,7 @@ Public Class UtilitiesTests
             File.Delete(f)
         End Try
         Assert.Equal(EnvironmentHelper.GetLinkerTimestampUtc(dll), EnvironmentHelper.GetExecutingAssemblyBuildDate())
+        Assert.InRange(EnvironmentHelper.GetExecutingAssemblyBuildDate(), Date.UtcNow.AddDays(-2), Date.UtcNow.AddMinutes(5))
     End Sub
 
     <Fact>
