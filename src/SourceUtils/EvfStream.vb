@@ -1568,8 +1568,8 @@ Namespace SourceUtils
                 Return Nothing
             End If
 
-            ' Fifth category: entry, the file entries
-            If fileObjectList.FileObjects.Count = 5 AndAlso fileObjectList.FileObjects(4).Tag = "entry" Then
+            ' Tag 5, type Folder subobjects
+            If fileObjectList.FileObjects.Count = 5 AndAlso fileObjectList.FileObjects(4).Tag = "5" Then
                 Dim index As Integer
                 Dim value As String
                 For i As Integer = 0 To fileObjectList.FileObjects(4).RecordFileObjects.Count - 1

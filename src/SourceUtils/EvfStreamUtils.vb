@@ -10,7 +10,7 @@ Namespace SourceUtils
     ' ------------------------
     ' 1           Number of categories
     ' per category:
-    '             Category name (main, srce, sub, rec, perm, entry ...)
+    '             Category name (main, srce, sub, rec, perm, entry ...); the tag is its number, from 1
     '             Optional index line of two numbers (srce, sub, entry ...)
     '             Field identifiers separated by tabs
     '             Value lines separated by tabs, each preceded by an index line when the category has one.
@@ -118,8 +118,10 @@ Namespace SourceUtils
                     Exit For
                 End If
 
+                ' The tag is the category's number; its name picks the long field names
                 Dim fileObject As New FileObject
-                fileObject.Tag = lines(index)
+                fileObject.Tag = category.ToString()
+                Dim categoryName As String = lines(index)
                 index += 1
 
                 ' An index line of numbers follows the name of the categories holding indexed records
@@ -129,9 +131,9 @@ Namespace SourceUtils
                 End If
 
                 Dim names As Dictionary(Of String, String) = Nothing
-                If fileObject.Tag = "main" Then
+                If categoryName = "main" Then
                     names = MainFieldNames
-                ElseIf fileObject.Tag = "entry" Then
+                ElseIf categoryName = "entry" Then
                     names = EntryFieldNames
                 End If
 
