@@ -8,7 +8,6 @@ Namespace Shell
 ''' bytes just before the item's last two bytes.
 ''' </summary>
 Public Class ExtraUriData
-    Implements IBinaryReadable
 #Region " Private Members "
     Private m_Size As Integer
     Private m_Fragment As String = String.Empty
@@ -29,7 +28,7 @@ Public Class ExtraUriData
 #End Region
 
 #Region " Public Methods "
-    Public Sub ReadFrom(reader As BinaryReader) Implements IBinaryReadable.ReadFrom
+    Public Sub ReadFrom(reader As BinaryReader)
         reader.BaseStream.Seek(-(m_Size + 2), SeekOrigin.End)
         m_Fragment = reader.ReadUnicodeStringWithMaxLength(m_Size)
     End Sub
