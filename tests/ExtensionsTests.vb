@@ -114,6 +114,18 @@ Public Class ExtensionsTests
     Public Sub DateTimes()
         Assert.Equal(86400L, New DateTime(1970, 1, 2).ToUnix())
         Assert.Equal(Date.MinValue, Date.Now.GetNetworkTime(""))
+        ' A one-shot NTP server on loopback answers with transmit seconds 3600 after 1900.
+        Using server As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 123))
+            Dim answer = Task.Run(Sub()
+                                      Dim peer As Net.IPEndPoint = Nothing
+                                      server.Receive(peer)
+                                      Dim reply(47) As Byte
+                                      reply(42) = &HE : reply(43) = &H10
+                                      server.Send(reply, 48, peer)
+                                  End Sub)
+            Assert.Equal(New Date(1900, 1, 1, 1, 0, 0), Date.Now.GetNetworkTime("127.0.0.1"))
+            answer.Wait()
+        End Using
         Assert.True(Date.MinValue.IsEmpty())
     End Sub
 
