@@ -1,6 +1,5 @@
 Imports System.Security.Cryptography
 
-
 Namespace Cryptography
   Public Class RC4Crypto
     Implements IDisposable

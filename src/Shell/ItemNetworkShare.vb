@@ -11,10 +11,8 @@ Namespace Shell
 Public Class ItemNetworkShare
 #Region " Private Members "
     Private m_RootFolder As ItemRootFolder
-    Private m_Flags As Byte
     Private m_Name As String = String.Empty
     Private m_Description As String = String.Empty
-    Private m_Comment As String = String.Empty
     Private m_NetworkType As String = String.Empty
 #End Region
 
@@ -61,15 +59,13 @@ Public Class ItemNetworkShare
                     m_NetworkType = "Unknown"
             End Select
             reader.ReadByte()
-            m_Flags = reader.ReadByte()
+            Dim flags As Byte = reader.ReadByte()
 
             Dim codePage As Integer = Text.Encoding.Default.CodePage
             m_Name = reader.ReadNullTerminatedAnsiString(codePage)
-            If (m_Flags And &H80) <> 0 Then
+            ' The comment (flag &H40) that may follow is not read: nothing asks for it.
+            If (flags And &H80) <> 0 Then
                 m_Description = reader.ReadNullTerminatedAnsiString(codePage)
-            End If
-            If (m_Flags And &H40) <> 0 Then
-                m_Comment = reader.ReadNullTerminatedAnsiString(codePage)
             End If
         End Using
     End Sub

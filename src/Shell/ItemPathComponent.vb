@@ -18,10 +18,8 @@ Public Class ItemPathComponent
     Private m_Accessed As DateTime
     Private m_Attributes As FileAttributes
     Private m_Created As DateTime
-    Private m_FileSize As UInt32
     Private m_LastModified As DateTime
     Private m_LongName As String = String.Empty
-    Private m_ShortName As String = String.Empty
 #End Region
 
 #Region " Constructor "
@@ -64,15 +62,15 @@ Public Class ItemPathComponent
             ' Type flag &H04 marks a Unicode short name.
             Dim isUnicode As Boolean = (reader.ReadByte() And &H4) <> 0
             reader.ReadByte()
-            m_FileSize = reader.ReadUInt32()
+            reader.ReadUInt32() ' file size
             m_LastModified = DateConverter.FromWinDos(reader.ReadUInt32())
             m_Attributes = CType(reader.ReadUInt16(), FileAttributes)
+            ' The short name is the long name until an extension block gives one.
             If isUnicode Then
-                m_ShortName = reader.ReadNullTerminatedUnicodeString()
+                m_LongName = reader.ReadNullTerminatedUnicodeString()
             Else
-                m_ShortName = reader.ReadNullTerminatedAnsiString(Text.Encoding.Default.CodePage)
+                m_LongName = reader.ReadNullTerminatedAnsiString(Text.Encoding.Default.CodePage)
             End If
-            m_LongName = m_ShortName
             If reader.BaseStream.Position Mod 2 = 1 Then
                 reader.ReadByte()
             End If

@@ -23,7 +23,11 @@ Namespace SourceUtils
         ' The categories read from a section
         Public Class FileObjectList
 
-            Public Property IsEmpty As Boolean = True
+            Public ReadOnly Property IsEmpty As Boolean
+                Get
+                    Return FileObjects.Count = 0
+                End Get
+            End Property
 
             Public Property FileObjects As New List(Of FileObject)
 
@@ -81,19 +85,8 @@ Namespace SourceUtils
 
         Public Shared Function ReadFileObjectBasedStorage(stream As Stream, length As Integer, hasByteOrderMark As Boolean, isUnicode As Boolean, codePage As Integer) As FileObjectList
 
-            Dim data As Byte() = New Byte(length - 1) {}
-            Dim total As Integer = 0
-            Do While total < length
-                Dim count As Integer = stream.Read(data, total, length - total)
-                If count <= 0 Then
-                    Exit Do
-                End If
-                total += count
-            Loop
-
-            If total < length Then
-                Array.Resize(data, total)
-            End If
+            ' Up to length bytes; the reader is not disposed, so the caller's stream stays open.
+            Dim data As Byte() = New BinaryReader(stream).ReadBytes(length)
 
             Return ReadFileObjectBasedStorage(data, hasByteOrderMark, isUnicode, codePage)
 
@@ -175,7 +168,6 @@ Namespace SourceUtils
                 result.FileObjects.Add(fileObject)
             Next
 
-            result.IsEmpty = result.FileObjects.Count = 0
             Return result
 
         End Function
