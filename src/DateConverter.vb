@@ -123,8 +123,8 @@ Public Class DateConverter
     ''' </summary>
     Public Shared Function FromFiletime(lowValue As Integer, highValue As Integer) As Date
         ' highValue is widened to Long before shifting, because shifting a 32-bit Integer by 32 in
-        ' VB masks the count to 0 and would leave the value unshifted.
-        Return FromFiletime((CType(highValue, Long) << 32) + lowValue)
+        ' VB masks the count to 0 and would leave the value unshifted. lowValue is taken unsigned.
+        Return FromFiletime((CType(highValue, Long) << 32) + (lowValue And &HFFFFFFFFL))
     End Function
 
     ' This overload handles data from BinaryReader

@@ -66,6 +66,8 @@ Public Class ConvertersTests
         Assert.Equal(d, DateConverter.FromFiletime(ft))
         Assert.Equal(d, DateConverter.FromFiletime(CULng(ft)))
         Assert.Equal(d, DateConverter.FromFiletime(CUInt(ft And &HFFFFFFFFL), CUInt(ft >> 32)))
+        ' A low word with its top bit set is taken unsigned
+        Assert.Equal(New Date(1969, 7, 20, 20, 17, 40), DateConverter.FromFiletime(-1707275776, 27078880))
         Assert.Equal(Date.MinValue, DateConverter.FromFiletime(0L))
         Assert.Equal(DateConverter.DateMaximum, DateConverter.FromFiletime(Long.MaxValue))
         Assert.Equal(1234567890L, DateConverter.ToUnixSeconds(d))

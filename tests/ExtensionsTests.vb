@@ -146,6 +146,7 @@ Public Class ExtensionsTests
             Assert.True(f.CanWrite())
             Assert.True(f.IsZeroLength())
             Assert.False(d.IsEmpty())
+            Assert.Equal({"", "srv", "data"}, New DirectoryInfo("/srv/data/in").GetDirectoryList())
         Finally
             d.Delete(True)
         End Try
@@ -156,6 +157,7 @@ Public Class ExtensionsTests
         Assert.Equal("abc", Encoding.UTF8.GetStringWithoutPreamble(New Byte() {&HEF, &HBB, &HBF, 97, 98, 99}))
         Assert.Equal("", Encoding.UTF8.GetStringWithoutPreamble(New Byte() {&HEF, &HBB, &HBF}))
         Assert.Equal("", Encoding.UTF8.GetStringWithoutPreamble(Nothing))
+        Assert.Equal("Hello", Encoding.UTF8.GetStringWithoutPreamble(Encoding.UTF8.GetBytes("Hello")))
         Dim l As New List(Of String)
         l.Add("{0}", 7)
         l.Add("{0}{1}", 1, 2)
@@ -189,6 +191,7 @@ Public Class ExtensionsTests
         Assert.Throws(Of ArgumentException)(Sub() abc.ReplaceSubstring(3, 0, "Z"))
         Assert.Throws(Of ArgumentException)(Sub() abc.ReplaceSubstring(1, 3, "Z"))
         Assert.Equal("ab", "abc".Truncate(2))
+        Assert.Equal("line", ("line" & Environment.NewLine).RemoveTrailingNewline())
         Assert.Equal("a" & Environment.NewLine & "b" & vbTab, "a\r\nb\t".Unescape())
         Dim c = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture

@@ -56,7 +56,7 @@ Namespace Extensions
             Dim directory As String = Path.GetDirectoryName(di.FullName)
             Dim list As List(Of String) = New List(Of String)
 
-            list.AddRange(directory.Split("\"c))
+            list.AddRange(directory.Split(Path.DirectorySeparatorChar))
 
             Return list
 

@@ -20,9 +20,9 @@ Namespace Extensions
             End If
 
             Dim preamble() As Byte = e.GetPreamble
-            ' For UTF-8 the preamble is 3 bytes. An encoding with no preamble gives 0, so every
-            ' byte is decoded.
-            Dim length1 As Integer = preamble.Length
+            ' For UTF-8 the preamble is 3 bytes. Bytes that don't start with it, or an encoding
+            ' with no preamble, give 0, so every byte is decoded.
+            Dim length1 As Integer = If(bytes.Take(preamble.Length).SequenceEqual(preamble), preamble.Length, 0)
             Dim length2 As Integer = bytes.Length
 
             ' __ Nothing after preamble
@@ -31,10 +31,10 @@ Namespace Extensions
                 Return String.Empty
             End If
 
-            ' For example, 10 bytes under UTF-8 leaves a 7-byte result.
+            ' For example, 10 bytes that start with the UTF-8 preamble leave a 7-byte result.
             Dim result As Byte() = New Byte(length2 - length1 - 1) {}
 
-            Array.Copy(bytes, preamble.Length, result, 0, length2 - length1)
+            Array.Copy(bytes, length1, result, 0, length2 - length1)
 
             Return e.GetString(result)
 

@@ -245,9 +245,7 @@ Namespace Extensions
 			If String.IsNullOrEmpty(value) = True Then Return String.Empty
 
 			If value.EndsWith(Environment.NewLine) = True Then
-				' Removes 2 characters, which assumes Environment.NewLine is the two-character CR
-				' LF.
-				Return value.Substring(0, value.Length - 2)
+				Return value.Substring(0, value.Length - Environment.NewLine.Length)
 			Else
 				Return value
 			End If
