@@ -9,12 +9,12 @@ Public Class DevicesTests
         ' A disk image named as the device stands in for it; Mono's registry for Windows'.
         File.WriteAllBytes(Dev0, New Byte(4095) {})
         Dim key = Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\disk\Enum")
-        key.SetValue("0", "USBSTOR\Disk&Ven_Acme&Prod_X\414243")
+        key.SetValue("0", "USBSTOR\Disk&Ven_Best_Buy&Prod_X\414243")
         Try
             Assert.Equal({"0"}, PhysicalDriveInfo.GetDrives().Select(Function(d) d.Name))
             Dim d0 As New PhysicalDriveInfo(Dev0)
             Assert.Equal(4096L, d0.TotalSize)
-            Assert.Equal({"USB", "Acme", "ABC", "USBSTOR"}, {d0.InterfaceType, d0.Vendor, d0.SerialNumber, d0.PNPDeviceID})
+            Assert.Equal({"USB", "Best Buy", "ABC", "USBSTOR"}, {d0.InterfaceType, d0.Vendor, d0.SerialNumber, d0.PNPDeviceID})
             Assert.Equal(DriveType.Removable, d0.DriveType)
             Assert.True(d0.IsVirtual)
             Assert.False(d0.IsError)

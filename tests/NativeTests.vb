@@ -21,6 +21,6 @@ Public Class NativeTests
 
     <Fact>
     Public Sub FolderBrowserSupportedPlatform()
-        Assert.Equal(Environment.OSVersion.Version.Major >= 6, FolderBrowserNative.IsSupportedPlatform())
+        Assert.Equal(Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6, FolderBrowserNative.IsSupportedPlatform())
     End Sub
 End Class

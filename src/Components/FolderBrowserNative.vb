@@ -137,7 +137,7 @@ Public Class FolderBrowserNative
   End Function
 
   Public Shared Function IsSupportedPlatform() As Boolean
-    Return Environment.OSVersion.Version.Major >= 6
+    Return Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6
   End Function
 
   ''' <summary>

@@ -238,7 +238,7 @@ Namespace Devices
 
                 ' Takes the text after the first underscore of the second &-separated token. For
                 ' example, "Disk&Ven_Acme&Prod_X" gives "Acme". Underscores then become spaces.
-                m1 = Regex.Match(vInfo, "[^& ]+&[^&]+_([^&]+)", RegexOptions.IgnoreCase)
+                m1 = Regex.Match(vInfo, "[^& ]+&[^&]+?_([^&]+)", RegexOptions.IgnoreCase)
                 If (m1.Success) Then
                     _vendor = m1.Groups(1).Value.Replace("_"c, " "c)
                 End If
