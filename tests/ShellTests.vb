@@ -53,7 +53,7 @@ Public Class ShellTests
             Entry(&H32, t1, FileAttributes.Archive, "NOTEPAD.EXE", Ext(9, t2, t3, "notepad.exe"))}
         Dim root As New RootMyComputer(New ItemRootFolder(items(0)))
         root.ProcessItemIdList(items)
-        Assert.Equal("C:\Windows\System32\notepad.exe", root.FullPath.Replace("/"c, "\"c))
+        Assert.Equal("C:\Windows\System32\notepad.exe", root.FullPath)
         Assert.Equal(t1, root.LastModified)
         Assert.Equal(t2, root.Created)
         Assert.Equal(t3, root.Accessed)
@@ -70,7 +70,7 @@ Public Class ShellTests
             Entry(&H32, t, FileAttributes.ReadOnly, "A.TXT", Ext(8, t, t, "a.txt"))}
         Dim root As New RootNetworkComputersAndDevices(New ItemRootFolder(items(0)))
         root.ProcessItemIdList(items)
-        Assert.Equal("\\server\share\Docs\a.txt", root.FullPath.Replace("/"c, "\"c))
+        Assert.Equal("\\server\share\Docs\a.txt", root.FullPath)
         Assert.Equal("Share", root.NetworkType)
         Assert.Equal("Team files", root.Description)
         Assert.Equal(FileAttributes.ReadOnly, root.Attributes)

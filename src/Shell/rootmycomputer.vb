@@ -106,7 +106,7 @@ Public Class RootMyComputer
                 m_FullPath.Append(folderEntry.LongName)
                 ' Each folder name ends with a separator, e.g. "Windows" then "System32" gives
                 ' "Windows\System32\".
-                m_FullPath.Append(Path.DirectorySeparatorChar)
+                m_FullPath.Append("\"c)
             End If
 
         Catch x As Exception

@@ -108,7 +108,7 @@ Public Class RootNetworkComputersAndDevices
             If Not String.IsNullOrEmpty(netShare.Name) Then
                 m_FullPath.Append(netShare.Name)
                 ' The share name ends with a separator so folder and file names append below it.
-                m_FullPath.Append(Path.DirectorySeparatorChar)
+                m_FullPath.Append("\"c)
             End If
             ' Taken even when the name is empty. A later share item overwrites them.
             m_NetworkType = netShare.NetworkType
@@ -125,7 +125,7 @@ Public Class RootNetworkComputersAndDevices
             If Not String.IsNullOrEmpty(folderEntry.LongName) Then
                 m_FullPath.Append(folderEntry.LongName)
                 ' Empty folder names add neither a name nor a separator.
-                m_FullPath.Append(Path.DirectorySeparatorChar)
+                m_FullPath.Append("\"c)
             End If
 
         Catch x As Exception
