@@ -50,19 +50,22 @@ Public Class EvfTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ImageSplitOverTwoSegments()
+    ' SMART segments are named in lower case, and the next one must be found under that case
+    <Theory>
+    <InlineData("split", "E01", "E02")>
+    <InlineData("smart", "s01", "s02")>
+    Public Sub ImageSplitOverTwoSegments(name As String, ext1 As String, ext2 As String)
         Dim tmp As String = Path.Combine(Path.GetTempPath(), "evf-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(tmp)
         Try
-            For Each ext As String In {"E01", "E02"}
-                Using src As New GZipStream(File.OpenRead(Dir & "split." & ext & ".gz"), CompressionMode.Decompress),
-                      dst As FileStream = File.Create(Path.Combine(tmp, "split." & ext))
+            For Each ext As String In {ext1, ext2}
+                Using src As New GZipStream(File.OpenRead(Dir & name & "." & ext & ".gz"), CompressionMode.Decompress),
+                      dst As FileStream = File.Create(Path.Combine(tmp, name & "." & ext))
                     src.CopyTo(dst)
                 End Using
             Next
             Dim expected As Byte() = Enumerable.Repeat(Raw.Take(16384), 70).SelectMany(Function(b) b).ToArray()
-            Using e As New EvfStream(Path.Combine(tmp, "split.E01"))
+            Using e As New EvfStream(Path.Combine(tmp, name & "." & ext1))
                 Assert.Equal(expected.LongLength, e.Length)
                 Assert.Equal(expected, ReadAll(e))
                 ' Back from the second segment into the first, then across the boundary

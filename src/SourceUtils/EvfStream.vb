@@ -1128,8 +1128,9 @@ Namespace SourceUtils
                         ' The segment is exhausted, move to the next segment
                         r.Close()
 
-                        ' Append the segment number to the file name
-                        currentSegmentFile = Path.Combine(dirName, fName + GetEVFExtension(segmentNumber + 1, imageExt))
+                        ' Append the segment number to the file name, in the letter case of the first segment's extension
+                        Dim nextExt As String = GetEVFExtension(segmentNumber + 1, imageExt)
+                        currentSegmentFile = Path.Combine(dirName, fName + If(Path.GetExtension(firstSegmentFile) = ext, nextExt.ToLowerInvariant(), nextExt))
 
                         Try
                             ' Open the next segment
