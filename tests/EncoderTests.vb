@@ -111,5 +111,7 @@ Public Class EncoderTests
             ms.WriteByte(CByte((adler >> s) And &HFFUI))
         Next
         Assert.Equal(data, Compression.ZLib.Decompress(ms.ToArray(), data.Length))
+        ' Corrupt data is refused, not given back as zeros
+        Assert.Throws(Of InvalidDataException)(Function() Compression.ZLib.Decompress(New Byte() {&H78, &H9C, 1, 2, 3}, 10))
     End Sub
 End Class

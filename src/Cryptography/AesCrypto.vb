@@ -42,16 +42,17 @@ Namespace Cryptography
 #Region "Methods"
     Public Function EncryptBytes(buffer() As Byte) As Byte()
 
-      Dim _encryptedStream As MemoryStream = New MemoryStream()
-
-      Dim _cryptoStream As CryptoStream = New CryptoStream(_encryptedStream, myAesCryptoServiceProvider.CreateEncryptor(), CryptoStreamMode.Write)
-      Try
-        _cryptoStream.Write(buffer, 0, buffer.Length)
-        _cryptoStream.FlushFinalBlock()
-      Catch cex As CryptographicException
-        Throw
-      End Try
-      Return _encryptedStream.ToArray()
+      Using _encryptedStream As MemoryStream = New MemoryStream(),
+            _encryptor As ICryptoTransform = myAesCryptoServiceProvider.CreateEncryptor(),
+            _cryptoStream As CryptoStream = New CryptoStream(_encryptedStream, _encryptor, CryptoStreamMode.Write)
+        Try
+          _cryptoStream.Write(buffer, 0, buffer.Length)
+          _cryptoStream.FlushFinalBlock()
+        Catch cex As CryptographicException
+          Throw
+        End Try
+        Return _encryptedStream.ToArray()
+      End Using
 
     End Function
 

@@ -110,7 +110,7 @@ Namespace OLE
         Public ReadOnly Property IsPropertySet() As Boolean
             Get
                 ' Name decodes the name bytes again on every call, so this test does too.
-                Return Name.StartsWith(_NamePrefix)
+                Return Name.StartsWith(_NamePrefix, StringComparison.Ordinal)
             End Get
         End Property
 
@@ -613,9 +613,9 @@ Namespace OLE
             ' Guid.ToString gives lowercase hyphenated text, matching these literals. Any other
             ' FMTID yields "Unknown".
             Select Case val.ToString
-                Case "d5cdd505-2e9c-101b-9397-08002b2cf9ae"
-                    Return "Document Summary Information"
                 Case "d5cdd502-2e9c-101b-9397-08002b2cf9ae"
+                    Return "Document Summary Information"
+                Case "f29f85e0-4ff9-1068-ab91-08002b27b3d9"
                     Return "General Summary Information"
                 Case "64440492-4c8b-11d1-8b70-080036b11a03"
                     Return "Uri"

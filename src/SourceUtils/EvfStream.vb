@@ -1772,12 +1772,13 @@ Namespace SourceUtils
             Dim sectionStart As Long = (tOffset And Integer.MaxValue) + chunkTables(currentTableIndex).BaseOffset
             Dim sectionNextStart As Long = (nextChunkOffset And Integer.MaxValue) + chunkTables(currentTableIndex).BaseOffset
 
-            ' Get chunk length
+            ' Get chunk length. Only an uncompressed chunk has a checksum after it; a compressed
+            ' chunk ends with its zlib stream's own.
             If currentChunkIndex <> chunkTables(currentTableIndex).OffsetEnd Then
-                tempLen = sectionNextStart - sectionStart - 4 ' Don't count checksum
+                tempLen = sectionNextStart - sectionStart - If(lastCompressed, 0, 4) ' Don't count checksum
             Else
                 ' Last chunk length is measured as address remainder
-                tempLen = chunkTables(currentTableIndex).SectionEnd - sectionStart - 4
+                tempLen = chunkTables(currentTableIndex).SectionEnd - sectionStart - If(lastCompressed, 0, 4)
             End If
 
             ' Set the stream read start position
