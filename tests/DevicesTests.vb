@@ -44,6 +44,7 @@ Public Class DevicesTests
         Assert.Equal({0UI, 1UI}, disks.Select(Function(d) d.Index))
         Assert.Equal({3US, 4US}, disks(0).Capabilities)
         Assert.Equal(500105249280UL, disks(0).Size)
+        Assert.Equal(New DateTimeOffset(2023, 1, 15, 10, 30, 0, TimeSpan.FromHours(1)).LocalDateTime, disks(0).InstallDate)
         Assert.Equal("Disk 1: Acme X USB Device", disks(1).ToString())
         Dim parts = Win32Devices.GetDiskPartitions()
         Assert.Equal({"Disk #0, Partition #0", "Disk #0, Partition #1", "Disk #1, Partition #0"}, parts.Select(Function(p) p.DeviceID))

@@ -70,6 +70,8 @@ Public Class FolderBrowserNative
           If NativeMethods.SHCreateShellItem(IntPtr.Zero, IntPtr.Zero, path, selectedShellItem) = 0 Then
             dialog.SetFolder(selectedShellItem)
           End If
+          ' The shell item holds its own copy of the item list, so the parsed one is freed here.
+          Marshal.FreeCoTaskMem(path)
         End If
       End If
 
@@ -108,6 +110,7 @@ Public Class FolderBrowserNative
       Else
         Dim items As IShellItemArray = Nothing
         dialog.GetResults(items)
+        Me._selectedPaths.Clear()
 
         Dim itemCount As UInteger = 0
         items.GetCount(itemCount)
@@ -117,8 +120,7 @@ Public Class FolderBrowserNative
           If (items.GetItemAt(i, item) = 0) Then
             Dim filePath As String = String.Empty
             item.GetDisplayName(NativeMethods.SIGDN.SIGDN_FILESYSPATH, filePath)
-            ' Paths are appended and the list is never cleared, so repeated calls collect the
-            ' results of every call.
+            ' The list holds only this call's choice; it was cleared above.
             Me._selectedPaths.Add(filePath)
 
           End If

@@ -214,6 +214,7 @@ Namespace Devices
                 If (deviceInfo.GetValue(_name) IsNot Nothing) Then
                     _pnpDeviceID = deviceInfo.GetValue(_name).ToString
                 End If
+                deviceInfo.Close()
             End If
 
             If String.IsNullOrEmpty(_pnpDeviceID) Then

@@ -18,21 +18,27 @@ Namespace Devices
       Dim results As New List(Of LogicalPhysicalMap)
 
       ' With no scope given, the searcher uses the default namespace.
-      Dim searcher As New ManagementObjectSearcher("select * from Win32_DiskDrive")
-      ' Walks disk, then partition, then logical disk. A disk without partitions, or a partition
-      ' without a logical disk, adds no entry. A volume reached through several partitions gets
-      ' one entry per partition.
-      For Each winProfileInfo As ManagementObject In searcher.Get()
-        For Each related As ManagementObject In winProfileInfo.GetRelated("Win32_DiskPartition")
-          For Each logicalRelated As ManagementObject In related.GetRelated("Win32_LogicalDisk")
-            Dim map As New LogicalPhysicalMap()
-            map.Logical = CStr(logicalRelated.Item("Name"))
-            ' Index is the disk's own WMI Index, read again for every logical disk under it.
-            map.Physical = CInt(winProfileInfo("Index"))
-            results.Add(map)
-          Next
+      Using searcher As New ManagementObjectSearcher("select * from Win32_DiskDrive"),
+            drives As ManagementObjectCollection = searcher.Get()
+        ' Walks disk, then partition, then logical disk. A disk without partitions, or a partition
+        ' without a logical disk, adds no entry. A volume reached through several partitions gets
+        ' one entry per partition.
+        For Each winProfileInfo As ManagementObject In drives
+          Using partitions As ManagementObjectCollection = winProfileInfo.GetRelated("Win32_DiskPartition")
+            For Each related As ManagementObject In partitions
+              Using logicalDisks As ManagementObjectCollection = related.GetRelated("Win32_LogicalDisk")
+                For Each logicalRelated As ManagementObject In logicalDisks
+                  Dim map As New LogicalPhysicalMap()
+                  map.Logical = CStr(logicalRelated.Item("Name"))
+                  ' Index is the disk's own WMI Index, read again for every logical disk under it.
+                  map.Physical = CInt(winProfileInfo("Index"))
+                  results.Add(map)
+                Next
+              End Using
+            Next
+          End Using
         Next
-      Next
+      End Using
 
       Return results
     End Function
@@ -41,30 +47,32 @@ Namespace Devices
       Dim results As New List(Of Win32DiskPartition)
 
       Dim result As Win32DiskPartition = Nothing
-      Dim searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskPartition")
+      Using searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskPartition"),
+            rows As ManagementObjectCollection = searcher.Get()
 
-      For Each moMgmtObj As ManagementObject In searcher.Get()
-        ' A new instance per row is needed; reusing one object would leave every list entry
-        ' pointing at the same data.
-        result = New Win32DiskPartition()
-        ' CULng and CUInt turn a null WMI value into 0, so a missing property and a real zero look
-        ' the same in the result.
-        result.BlockSize = CULng(moMgmtObj("BlockSize"))
-        result.Bootable = CBool(moMgmtObj("Bootable"))
-        result.BootPartition = CBool(moMgmtObj("BootPartition"))
-        result.Caption = CStr(moMgmtObj("Caption"))
-        result.Description = CStr(moMgmtObj("Description"))
-        result.DeviceID = CStr(moMgmtObj("DeviceID"))
-        result.DiskIndex = CUInt(moMgmtObj("DiskIndex"))
-        result.HiddenSectors = CUInt(moMgmtObj("HiddenSectors"))
-        result.Index = CUInt(moMgmtObj("Index"))
-        result.Name = CStr(moMgmtObj("Name"))
-        result.NumberOfBlocks = CULng(moMgmtObj("NumberOfBlocks"))
-        result.Size = CULng(moMgmtObj("Size"))
-        result.StartingOffset = CULng(moMgmtObj("StartingOffset"))
+        For Each moMgmtObj As ManagementObject In rows
+          ' A new instance per row is needed; reusing one object would leave every list entry
+          ' pointing at the same data.
+          result = New Win32DiskPartition()
+          ' CULng and CUInt turn a null WMI value into 0, so a missing property and a real zero look
+          ' the same in the result.
+          result.BlockSize = CULng(moMgmtObj("BlockSize"))
+          result.Bootable = CBool(moMgmtObj("Bootable"))
+          result.BootPartition = CBool(moMgmtObj("BootPartition"))
+          result.Caption = CStr(moMgmtObj("Caption"))
+          result.Description = CStr(moMgmtObj("Description"))
+          result.DeviceID = CStr(moMgmtObj("DeviceID"))
+          result.DiskIndex = CUInt(moMgmtObj("DiskIndex"))
+          result.HiddenSectors = CUInt(moMgmtObj("HiddenSectors"))
+          result.Index = CUInt(moMgmtObj("Index"))
+          result.Name = CStr(moMgmtObj("Name"))
+          result.NumberOfBlocks = CULng(moMgmtObj("NumberOfBlocks"))
+          result.Size = CULng(moMgmtObj("Size"))
+          result.StartingOffset = CULng(moMgmtObj("StartingOffset"))
 
-        results.Add(result)
-      Next
+          results.Add(result)
+        Next
+      End Using
 
       Return results
     End Function
@@ -73,16 +81,18 @@ Namespace Devices
       Dim results As New List(Of Win32DiskDriveToDiskPartition)
 
       Dim result As Win32DiskDriveToDiskPartition = Nothing
-      Dim searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskDriveToDiskPartition")
+      Using searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskDriveToDiskPartition"),
+            rows As ManagementObjectCollection = searcher.Get()
 
-      For Each moMgmtObj As ManagementObject In searcher.Get()
-        result = New Win32DiskDriveToDiskPartition()
-        ' Antecedent and Dependent are WMI object path strings, kept as raw text.
-        result.Antecedent = CStr(moMgmtObj("Antecedent"))
-        result.Dependent = CStr(moMgmtObj("Dependent"))
+        For Each moMgmtObj As ManagementObject In rows
+          result = New Win32DiskDriveToDiskPartition()
+          ' Antecedent and Dependent are WMI object path strings, kept as raw text.
+          result.Antecedent = CStr(moMgmtObj("Antecedent"))
+          result.Dependent = CStr(moMgmtObj("Dependent"))
 
-        results.Add(result)
-      Next
+          results.Add(result)
+        Next
+      End Using
 
       Return results
     End Function
@@ -91,17 +101,19 @@ Namespace Devices
       Dim results As New List(Of Win32LogicalDiskToPartition)
 
       Dim result As Win32LogicalDiskToPartition = Nothing
-      Dim searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_LogicalDiskToPartition")
+      Using searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_LogicalDiskToPartition"),
+            rows As ManagementObjectCollection = searcher.Get()
 
-      For Each moMgmtObj As ManagementObject In searcher.Get()
-        result = New Win32LogicalDiskToPartition()
-        result.EndingAddress = CULng(moMgmtObj("EndingAddress"))
-        result.StartingAddress = CULng(moMgmtObj("StartingAddress"))
-        ' The raw path strings are passed as they come from WMI.
-        result.ParseMappings(CStr(moMgmtObj("Antecedent")), CStr(moMgmtObj("Dependent")))
+        For Each moMgmtObj As ManagementObject In rows
+          result = New Win32LogicalDiskToPartition()
+          result.EndingAddress = CULng(moMgmtObj("EndingAddress"))
+          result.StartingAddress = CULng(moMgmtObj("StartingAddress"))
+          ' The raw path strings are passed as they come from WMI.
+          result.ParseMappings(CStr(moMgmtObj("Antecedent")), CStr(moMgmtObj("Dependent")))
 
-        results.Add(result)
-      Next
+          results.Add(result)
+        Next
+      End Using
 
       Return results
     End Function
@@ -110,67 +122,71 @@ Namespace Devices
       Dim results As New List(Of Win32DiskDrive)
 
       Dim result As Win32DiskDrive
-      Dim searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskDrive")
+      Using searcher As New ManagementObjectSearcher("Root\CIMV2", "SELECT * FROM Win32_DiskDrive"),
+            rows As ManagementObjectCollection = searcher.Get()
 
-      For Each moMgmtObj As ManagementObject In searcher.Get()
-        result = New Win32DiskDrive()
-        ' A null numeric or Boolean property becomes 0 or False here. CStr leaves a null string as
-        ' Nothing.
-        result.Availability = CUShort(moMgmtObj("Availability"))
-        result.BytesPerSector = CUInt(moMgmtObj("BytesPerSector"))
-        ' DirectCast needs the runtime type to be exactly UShort(). A null array stays Nothing,
-        ' while any other array type throws InvalidCastException.
-        result.Capabilities = DirectCast(moMgmtObj("Capabilities"), UShort())
-        result.CapabilityDescriptions = DirectCast(moMgmtObj("CapabilityDescriptions"), String())
-        result.Caption = CStr(moMgmtObj("Caption"))
-        result.CompressionMethod = CStr(moMgmtObj("CompressionMethod"))
-        result.ConfigManagerErrorCode = CUInt(moMgmtObj("ConfigManagerErrorCode"))
-        result.ConfigManagerUserConfig = CBool(moMgmtObj("ConfigManagerUserConfig"))
-        result.CreationClassName = CStr(moMgmtObj("CreationClassName"))
-        result.DefaultBlockSize = CULng(moMgmtObj("DefaultBlockSize"))
-        result.Description = CStr(moMgmtObj("Description"))
-        result.DeviceID = CStr(moMgmtObj("DeviceID"))
-        result.ErrorCleared = CBool(moMgmtObj("ErrorCleared"))
-        result.ErrorDescription = CStr(moMgmtObj("ErrorDescription"))
-        result.FirmwareRevision = CStr(moMgmtObj("FirmwareRevision"))
-        result.Index = CUInt(moMgmtObj("Index"))
-        result.InstallDate = CDate(moMgmtObj("InstallDate"))
-        result.InterfaceType = CStr(moMgmtObj("InterfaceType"))
-        result.LastErrorCode = CUInt(moMgmtObj("LastErrorCode"))
-        result.Manufacturer = CStr(moMgmtObj("Manufacturer"))
-        result.MaxBlockSize = CULng(moMgmtObj("MaxBlockSize"))
-        result.MaxMediaSize = CULng(moMgmtObj("MaxMediaSize"))
-        result.MediaLoaded = CBool(moMgmtObj("MediaLoaded"))
-        result.MediaType = CStr(moMgmtObj("MediaType"))
-        result.MinBlockSize = CULng(moMgmtObj("MinBlockSize"))
-        result.Model = CStr(moMgmtObj("Model"))
-        result.Name = CStr(moMgmtObj("Name"))
-        result.NeedsCleaning = CBool(moMgmtObj("NeedsCleaning"))
-        result.NumberOfMediaSupported = CUInt(moMgmtObj("NumberOfMediaSupported"))
-        result.Partitions = CUInt(moMgmtObj("Partitions"))
-        result.PNPDeviceID = CStr(moMgmtObj("PNPDeviceID"))
-        result.PowerManagementCapabilities = DirectCast(moMgmtObj("PowerManagementCapabilities"), UShort())
-        result.PowerManagementSupported = CBool(moMgmtObj("PowerManagementSupported"))
-        result.SCSIBus = CUInt(moMgmtObj("SCSIBus"))
-        result.SCSILogicalUnit = CUShort(moMgmtObj("SCSILogicalUnit"))
-        result.SCSIPort = CUShort(moMgmtObj("SCSIPort"))
-        result.SCSITargetId = CUShort(moMgmtObj("SCSITargetId"))
-        result.SectorsPerTrack = CUInt(moMgmtObj("SectorsPerTrack"))
-        result.SerialNumber = CStr(moMgmtObj("SerialNumber"))
-        result.Signature = CUInt(moMgmtObj("Signature"))
-        result.Size = CULng(moMgmtObj("Size"))
-        result.Status = CStr(moMgmtObj("Status"))
-        result.StatusInfo = CUShort(moMgmtObj("StatusInfo"))
-        result.SystemCreationClassName = CStr(moMgmtObj("SystemCreationClassName"))
-        result.SystemName = CStr(moMgmtObj("SystemName"))
-        result.TotalCylinders = CULng(moMgmtObj("TotalCylinders"))
-        result.TotalHeads = CUInt(moMgmtObj("TotalHeads"))
-        result.TotalSectors = CULng(moMgmtObj("TotalSectors"))
-        result.TotalTracks = CULng(moMgmtObj("TotalTracks"))
-        result.TracksPerCylinder = CUInt(moMgmtObj("TracksPerCylinder"))
-        ' One entry is added per Win32_DiskDrive row, in the order WMI returns them.
-        results.Add(result)
-      Next
+        For Each moMgmtObj As ManagementObject In rows
+          result = New Win32DiskDrive()
+          ' A null numeric or Boolean property becomes 0 or False here. CStr leaves a null string as
+          ' Nothing.
+          result.Availability = CUShort(moMgmtObj("Availability"))
+          result.BytesPerSector = CUInt(moMgmtObj("BytesPerSector"))
+          ' DirectCast needs the runtime type to be exactly UShort(). A null array stays Nothing,
+          ' while any other array type throws InvalidCastException.
+          result.Capabilities = DirectCast(moMgmtObj("Capabilities"), UShort())
+          result.CapabilityDescriptions = DirectCast(moMgmtObj("CapabilityDescriptions"), String())
+          result.Caption = CStr(moMgmtObj("Caption"))
+          result.CompressionMethod = CStr(moMgmtObj("CompressionMethod"))
+          result.ConfigManagerErrorCode = CUInt(moMgmtObj("ConfigManagerErrorCode"))
+          result.ConfigManagerUserConfig = CBool(moMgmtObj("ConfigManagerUserConfig"))
+          result.CreationClassName = CStr(moMgmtObj("CreationClassName"))
+          result.DefaultBlockSize = CULng(moMgmtObj("DefaultBlockSize"))
+          result.Description = CStr(moMgmtObj("Description"))
+          result.DeviceID = CStr(moMgmtObj("DeviceID"))
+          result.ErrorCleared = CBool(moMgmtObj("ErrorCleared"))
+          result.ErrorDescription = CStr(moMgmtObj("ErrorDescription"))
+          result.FirmwareRevision = CStr(moMgmtObj("FirmwareRevision"))
+          result.Index = CUInt(moMgmtObj("Index"))
+          ' WMI gives a datetime as DMTF text, for example "20230115103000.000000+060"; a null one
+          ' stays the default date.
+          result.InstallDate = If(moMgmtObj("InstallDate") Is Nothing, Nothing, ManagementDateTimeConverter.ToDateTime(CStr(moMgmtObj("InstallDate"))))
+          result.InterfaceType = CStr(moMgmtObj("InterfaceType"))
+          result.LastErrorCode = CUInt(moMgmtObj("LastErrorCode"))
+          result.Manufacturer = CStr(moMgmtObj("Manufacturer"))
+          result.MaxBlockSize = CULng(moMgmtObj("MaxBlockSize"))
+          result.MaxMediaSize = CULng(moMgmtObj("MaxMediaSize"))
+          result.MediaLoaded = CBool(moMgmtObj("MediaLoaded"))
+          result.MediaType = CStr(moMgmtObj("MediaType"))
+          result.MinBlockSize = CULng(moMgmtObj("MinBlockSize"))
+          result.Model = CStr(moMgmtObj("Model"))
+          result.Name = CStr(moMgmtObj("Name"))
+          result.NeedsCleaning = CBool(moMgmtObj("NeedsCleaning"))
+          result.NumberOfMediaSupported = CUInt(moMgmtObj("NumberOfMediaSupported"))
+          result.Partitions = CUInt(moMgmtObj("Partitions"))
+          result.PNPDeviceID = CStr(moMgmtObj("PNPDeviceID"))
+          result.PowerManagementCapabilities = DirectCast(moMgmtObj("PowerManagementCapabilities"), UShort())
+          result.PowerManagementSupported = CBool(moMgmtObj("PowerManagementSupported"))
+          result.SCSIBus = CUInt(moMgmtObj("SCSIBus"))
+          result.SCSILogicalUnit = CUShort(moMgmtObj("SCSILogicalUnit"))
+          result.SCSIPort = CUShort(moMgmtObj("SCSIPort"))
+          result.SCSITargetId = CUShort(moMgmtObj("SCSITargetId"))
+          result.SectorsPerTrack = CUInt(moMgmtObj("SectorsPerTrack"))
+          result.SerialNumber = CStr(moMgmtObj("SerialNumber"))
+          result.Signature = CUInt(moMgmtObj("Signature"))
+          result.Size = CULng(moMgmtObj("Size"))
+          result.Status = CStr(moMgmtObj("Status"))
+          result.StatusInfo = CUShort(moMgmtObj("StatusInfo"))
+          result.SystemCreationClassName = CStr(moMgmtObj("SystemCreationClassName"))
+          result.SystemName = CStr(moMgmtObj("SystemName"))
+          result.TotalCylinders = CULng(moMgmtObj("TotalCylinders"))
+          result.TotalHeads = CUInt(moMgmtObj("TotalHeads"))
+          result.TotalSectors = CULng(moMgmtObj("TotalSectors"))
+          result.TotalTracks = CULng(moMgmtObj("TotalTracks"))
+          result.TracksPerCylinder = CUInt(moMgmtObj("TracksPerCylinder"))
+          ' One entry is added per Win32_DiskDrive row, in the order WMI returns them.
+          results.Add(result)
+        Next
+      End Using
 
       Return results
     End Function

@@ -2,7 +2,7 @@
 ' query or GetRelated returns, enumerated as ManagementObject.
 Namespace System.Management
     Public Class ManagementObjectCollection
-        Implements IEnumerable(Of ManagementObject)
+        Implements IEnumerable(Of ManagementObject), IDisposable
 
         Private ReadOnly _items As List(Of ManagementObject)
 
@@ -17,5 +17,9 @@ Namespace System.Management
         Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
             Return GetEnumerator()
         End Function
+
+        ''' <summary>The stand-in holds nothing to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 End Namespace

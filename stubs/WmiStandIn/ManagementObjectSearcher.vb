@@ -2,6 +2,8 @@
 ' Windows. Get answers "SELECT * FROM Class" from the stand-in's XML file (see WmiRepository.vb).
 Namespace System.Management
     Public Class ManagementObjectSearcher
+        Implements IDisposable
+
         Private ReadOnly _query As String
 
         ''' <summary>A query on the default namespace, root\cimv2.</summary>
@@ -17,5 +19,9 @@ Namespace System.Management
         Public Function [Get]() As ManagementObjectCollection
             Return WmiRepository.Load().Query(_query)
         End Function
+
+        ''' <summary>The stand-in holds nothing to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 End Namespace
