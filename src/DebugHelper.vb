@@ -101,7 +101,7 @@ Public Class DebugHelper
 
             sb = New StringBuilder
             With sb
-                .AppendLine(String.Format("Object (type:""{0}""):", obj))
+                .AppendLine(String.Format("Object (type:""{0}""):", obj.GetType()))
                 For Each pr As Reflection.PropertyInfo In attribs
                     .AppendLine(String.Format("{0}: {1}", pr.Name, pr.GetValue(obj, Nothing)))
                 Next

@@ -116,12 +116,14 @@ Public NotInheritable Class EnvironmentHelper
 
         Try
 
-            Dim WCtrl As New Net.WebClient
+            Using WCtrl As New Net.WebClient
 
-            ' Returns True only if the request opens without an exception. Any failure returns
-            ' False.
-            WCtrl.OpenRead(ik(1784666556))
-            Return True
+                ' Returns True only if the request opens without an exception. Any failure returns
+                ' False. The response is closed at once.
+                WCtrl.OpenRead(ik(1784666556)).Close()
+                Return True
+
+            End Using
 
         Catch
             Return False

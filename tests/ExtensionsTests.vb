@@ -31,6 +31,10 @@ Public Class ExtensionsTests
     Public Sub BinaryReaderReadStringModes()
         ' 0: ANSI up to count, cut at the first NUL
         Assert.Equal("AB", R(65, 66, 0, 67).ReadString(1252, 4, 0))
+        ' 0: an ANSI zero stops reading, and the zero padding after it is not taken for UTF-16
+        Dim padded = R(65, 66, 0, 0, 0, 0)
+        Assert.Equal("AB", padded.ReadString(1252, 6, 0))
+        Assert.Equal(3L, padded.BaseStream.Position)
         ' 0: a zero at an odd index switches to UTF-16 and stops at an even zero
         Dim br = R(65, 0, 66, 0, 0, 0, 99, 99)
         Assert.Equal("AB", br.ReadString(1252, 3, 0))
@@ -126,6 +130,12 @@ Public Class ExtensionsTests
             Assert.Equal(New Date(1900, 1, 1, 1, 0, 0), Date.Now.GetNetworkTime("127.0.0.1"))
             answer.Wait()
         End Using
+        ' A server that never answers: the call gives up after its receive timeout.
+        Using silent As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, 123))
+            Dim unanswered = Task.Run(Function() Date.Now.GetNetworkTime("127.0.0.1"))
+            Assert.True(unanswered.Wait(10000))
+            Assert.Equal(Date.MinValue, unanswered.Result)
+        End Using
         Assert.True(Date.MinValue.IsEmpty())
     End Sub
 
@@ -133,7 +143,13 @@ Public Class ExtensionsTests
     Public Sub DirectoryAndFileInfo()
         Dim d = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()))
         Try
+            ' The probe leaves no file in the temp folder (a file another test made there is gone soon after).
+            Dim tempFiles = Function() Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp")
+            Dim before = tempFiles()
             Assert.True(d.IsWritable())
+            Dim added = tempFiles().Except(before).ToList()
+            Thread.Sleep(500)
+            Assert.Empty(added.Where(AddressOf File.Exists))
             Assert.False(New DirectoryInfo(Path.Combine(d.FullName, "none")).IsWritable())
             Assert.True(d.IsEmpty())
             Dim f = New FileInfo(Path.Combine(d.FullName, "a.bin"))
@@ -147,6 +163,7 @@ Public Class ExtensionsTests
             Assert.True(f.IsZeroLength())
             Assert.False(d.IsEmpty())
             Assert.Equal({"", "srv", "data"}, New DirectoryInfo("/srv/data/in").GetDirectoryList())
+            Assert.Empty(New DirectoryInfo(Path.GetPathRoot(d.FullName)).GetDirectoryList())
         Finally
             d.Delete(True)
         End Try

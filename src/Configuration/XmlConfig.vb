@@ -234,7 +234,9 @@ Namespace Configuration
         End If
         _xmlDocument.Save(Me.FilePath)
       Catch xex As XmlException
+        ' The malformed file is replaced by an empty one, and the value is written there.
         Me.DeleteFile(Me.FilePath)
+        Me.InternalSetValue(keyName, value)
       Catch ioex As IOException
         Throw
       Catch

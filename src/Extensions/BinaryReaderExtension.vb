@@ -252,12 +252,12 @@ Namespace Extensions
                     Cmp = EnumComponents.Combined
                 End If
 
-                ' Only mode 0 looks for a terminator. After the switch, a zero at an even index
-                ' stops reading and leaves the rest of the buffer zero.
+                ' Only mode 0 looks for a terminator: any zero while ANSI, and after the switch a
+                ' zero at an even index. It stops reading and leaves the rest of the buffer zero.
                 If CheckForEos _
                 AndAlso buffer(I) = 0 _
                 AndAlso (
-                Cmp = EnumComponents.Unicode _
+                Cmp = EnumComponents.Ansi _
                 OrElse (Cmp = EnumComponents.Combined AndAlso I Mod 2 = 0)
                 ) _
                 Then Exit Do

@@ -54,6 +54,9 @@ Public Module DateTimeExtension
                     ' __ Socket operations
 
                     socket.Connect(ipEndPoint)
+                    ' A lost or missing reply ends in an exception after 3 seconds, not a wait with
+                    ' no end.
+                    socket.ReceiveTimeout = 3000
                     socket.Send(socketData)
                     ' The reply overwrites the same 48-byte buffer that held the request.
                     socket.Receive(socketData)

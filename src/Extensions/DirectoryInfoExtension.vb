@@ -11,9 +11,8 @@ Namespace Extensions
         <Extension()>
         Public Function IsWritable(di As DirectoryInfo) As Boolean
 
-            ' GetTempFileName also creates a file in the temp folder. Only its name is reused here
-            ' as a probe name inside di.
-            Dim tempName As String = System.IO.Path.GetFileName(System.IO.Path.GetTempFileName())
+            ' GetRandomFileName creates no file. Its name is the probe name inside di.
+            Dim tempName As String = System.IO.Path.GetFileName(System.IO.Path.GetRandomFileName())
             Dim fullname As String = di.FullName
 
             Try
@@ -52,11 +51,11 @@ Namespace Extensions
         Public Function GetDirectoryList(di As DirectoryInfo) As List(Of String)
 
             ' This is the parent of di, so the list holds the parent's path segments. For example,
-            ' C:\a\b gives "C:" and "a".
+            ' C:\a\b gives "C:" and "a". A root has no parent and gives an empty list.
             Dim directory As String = Path.GetDirectoryName(di.FullName)
             Dim list As List(Of String) = New List(Of String)
 
-            list.AddRange(directory.Split(Path.DirectorySeparatorChar))
+            If directory IsNot Nothing Then list.AddRange(directory.Split(Path.DirectorySeparatorChar))
 
             Return list
 

@@ -47,6 +47,8 @@ Namespace Extensions
                 ' Read may return fewer bytes than asked for, so the loop continues until the
                 ' whole length is filled.
                 Dim bytesRead As Integer = fs.Read(buffer, bufferSize, bytesLength)
+                ' The file ended before its length was filled, for example because it shrank.
+                If bytesRead = 0 Then Throw New EndOfStreamException()
 
                 bufferSize += bytesRead
                 bytesLength -= bytesRead
