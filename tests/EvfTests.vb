@@ -36,6 +36,13 @@ Public Class EvfTests
             Assert.Equal(Raw.Skip(20000).Take(9000).ToArray(), ReadAt(e, 20000, SeekOrigin.Begin, 9000))
             Assert.Equal(Raw.Skip(Raw.Length - 100).ToArray(), ReadAt(e, -100, SeekOrigin.End, 100))
             Assert.Equal(Raw.Skip(100).Take(10).ToArray(), ReadAt(e, -Raw.Length + 100, SeekOrigin.Current, 10))
+            ' After ReadChunk, of the current chunk or another, Read goes on with the chunk after it
+            For Each n As Integer In {0, 2}
+                e.ReadChunk(n)
+                Dim buf(99) As Byte
+                Assert.Equal(100, e.Read(buf, 0, 100))
+                Assert.Equal(Raw.Skip((n + 1) * 8192).Take(100).ToArray(), buf)
+            Next
             Assert.Equal("CASE-42", e.CaseNumber)
             Assert.Equal("Examiner-J", e.Examiner)
             Assert.Equal("EV-7", e.EvidenceNumber)
@@ -96,6 +103,8 @@ Public Class EvfTests
         Assert.Equal(EvfStream.EvfSectionType.Table2, EvfStream.GetEvfSectionType("Table2"))
         Assert.Equal(EvfStream.EvfSectionType.Done, EvfStream.GetEvfSectionType("done"))
         Assert.Equal(EvfStream.EvfSectionType.Unknown, EvfStream.GetEvfSectionType("sectors2"))
+        ' Ex01 is a flag of its own: a test for EVF or AFF does not match it
+        Assert.Equal(SourceType.Unknown, SourceType.Ex01Stream And (SourceType.EvfStream Or SourceType.AFFStream))
         Assert.ThrowsAny(Of Exception)(Function() New EvfStream(Dir & "raw.bin"))
         Assert.ThrowsAny(Of Exception)(Function() New Ex01Stream(Dir & "raw.bin"))
         Assert.ThrowsAny(Of Exception)(Function() New Ex01Stream(Dir & "plain.E01"))

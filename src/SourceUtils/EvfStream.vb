@@ -758,8 +758,8 @@ Namespace SourceUtils
                     len = standardChunkSize
                 End If
 
-                chunkStartOffset = currentChunkIndex * CLng(standardChunkSize) + len
-                chunkReadOffset = 0
+                chunkStartOffset = currentChunkIndex * CLng(standardChunkSize)
+                chunkReadOffset = len
 
                 Return chunkBuffer
             Else
@@ -788,8 +788,8 @@ Namespace SourceUtils
                             len = standardChunkSize
                         End If
 
-                        chunkStartOffset = currentChunkIndex * CLng(standardChunkSize) + len
-                        chunkReadOffset = 0
+                        chunkStartOffset = currentChunkIndex * CLng(standardChunkSize)
+                        chunkReadOffset = len
 
                         Exit For
                     End If

@@ -370,7 +370,7 @@ Public Class Ex01Stream
    Case SeekOrigin.Current
     requestedPosition = _position + _blockPosition + offset
    Case SeekOrigin.End
-    requestedPosition = _length + offset - 1
+    requestedPosition = _length + offset
   End Select
 
   If requestedPosition < 0 Then Throw New IOException("An attempt was made to move the position before the beginning of the stream.")
@@ -429,8 +429,8 @@ Public Class Ex01Stream
    Else
     lastSize = _blockSize
    End If
-   _position = _blockNumber * _blockSize + lastSize
-   _blockPosition = 0
+   _position = _blockNumber * _blockSize
+   _blockPosition = lastSize
    Return (_blockData)
   Else
    For lastBlockDataOffsetPosition As Int32 = 0 To _blockDataOffsets.Count - 1
@@ -453,8 +453,8 @@ Public Class Ex01Stream
      Else
       finalBlockSize = _blockSize
      End If
-     _position = _blockNumber * _blockSize + finalBlockSize
-     _blockPosition = 0
+     _position = _blockNumber * _blockSize
+     _blockPosition = finalBlockSize
      Exit For
     End If
    Next lastBlockDataOffsetPosition
@@ -760,7 +760,7 @@ Public Class Ex01Stream
   Else
    _length = _deviceInfo.TotalSectors * _deviceInfo.BytesPerSector
    _blockSize = _caseData.SectorsPerBlock * _deviceInfo.BytesPerSector
-   _lastBlockSize = CInt(_deviceInfo.TotalSectors Mod _caseData.SectorsPerBlock * _deviceInfo.BytesPerSector)
+   _lastBlockSize = CInt((_deviceInfo.TotalSectors Mod _caseData.SectorsPerBlock) * _deviceInfo.BytesPerSector)
    If _lastBlockSize = 0 Then _lastBlockSize = _blockSize
    _lastBlockNumber = _caseData.TotalBlocks - 1
   End If

@@ -10,11 +10,7 @@ Namespace SourceUtils
         SingleStream = &H4      ' concatenated file (not sparse)
         DiskStream = &H8        ' filesystems written to disk or /dev/zero  is not sparse!)
         AFFStream = &H10        ' AFF files only (decreprated)
-        ''' <summary>
-        ''' &amp;H11 equals EvfStream Or AFFStream, so bitwise tests for either flag also match
-        ''' Ex01Stream.
-        ''' </summary>
-        Ex01Stream = &H11       ' former E01 file
+        Ex01Stream = &H20       ' former E01 file
         L01Stream = &H40        ' logical EnCase file 
         Lx01Stream = &H80       ' Zipped logical EnCase File
         Ad01Stream = &H100      ' Zipped linux dd's
