@@ -12,7 +12,7 @@ Namespace Extensions
         Public Function IsWritable(di As DirectoryInfo) As Boolean
 
             ' GetRandomFileName creates no file. Its name is the probe name inside di.
-            Dim tempName As String = System.IO.Path.GetFileName(System.IO.Path.GetRandomFileName())
+            Dim tempName As String = System.IO.Path.GetRandomFileName()
             Dim fullname As String = di.FullName
 
             Try
