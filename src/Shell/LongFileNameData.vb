@@ -87,12 +87,11 @@ Public Class LongFileNameData
             m_Version = reader.ReadInt16()
             m_Type = reader.ReadInt16()
             ' This third Int16 is read only to move past it. Its value is discarded.
-            Dim pad1 As Integer = reader.ReadInt16()
+            reader.ReadInt16()
             ' Created comes first, then accessed.
             m_Created = DateConverter.FromWinDos(reader.ReadUInt32())
             m_Accessed = DateConverter.FromWinDos(reader.ReadUInt32())
             m_Flag = reader.ReadInt16()
-            '** offset mismatch fix
             Select Case m_Version
                 Case 3
                     reader.BaseStream.Seek(offset + 18, SeekOrigin.Begin)
