@@ -234,7 +234,7 @@ Namespace SourceUtils
             Public StartOffset As Long
             Public EndOffsetIndicator As Long
             Public Path As String
-            Public DataBlocks As Integer
+            Public SubEntryCount As Integer
             Public IsDeleted As Boolean
             Public TypeFlags As Nullable(Of ULong)
             Public TypeOffset As Nullable(Of Long)
@@ -348,7 +348,7 @@ Namespace SourceUtils
                 Return chunkStartOffset + chunkReadOffset
             End Get
             Set(value As Long)
-                Seek(CLng(value), SeekOrigin.Begin)
+                Seek(value, SeekOrigin.Begin)
             End Set
         End Property
 
@@ -693,11 +693,11 @@ Namespace SourceUtils
             End If
 
             Dim chunkNumber As Integer = CInt(absIndex \ standardChunkSize)
-            Dim chunkIndex As Integer = CInt(absIndex Mod standardChunkSize)
+            Dim offsetInChunk As Integer = CInt(absIndex Mod standardChunkSize)
 
             If absIndex >= dataLength Then
                 ' Use last chunk size
-                chunkIndex += (chunkNumber - lastChunkIndex) * standardChunkSize
+                offsetInChunk += (chunkNumber - lastChunkIndex) * standardChunkSize
                 ' Seek to the last chunk
                 chunkNumber = lastChunkIndex
             End If
@@ -708,7 +708,7 @@ Namespace SourceUtils
                     chunkStartOffset = tmpTotalReadBytes
                 End If
 
-                chunkReadOffset = chunkIndex
+                chunkReadOffset = offsetInChunk
                 Return chunkStartOffset + chunkReadOffset
             Else
                 For i = 0 To chunkTables.Count - 1
@@ -729,7 +729,7 @@ Namespace SourceUtils
                         RefreshDataChunk()
 
                         chunkStartOffset = CLng(currentChunkIndex) * CLng(standardChunkSize)
-                        chunkReadOffset = chunkIndex
+                        chunkReadOffset = offsetInChunk
                         Exit For
                     End If
 
@@ -842,18 +842,18 @@ Namespace SourceUtils
 
             Dim track As EvfTrackData = trackEntries(index)
 
-            Dim trackData As New List(Of String)
-            trackData.Add(track.Path)
+            Dim pathParts As New List(Of String)
+            pathParts.Add(track.Path)
 
             While track.ParentIndex.HasValue
                 track = trackEntries(track.ParentIndex.Value)
-                trackData.Add(track.Path)
+                pathParts.Add(track.Path)
             End While
 
             ' Reverse for start to end ordering
-            trackData.Reverse()
+            pathParts.Reverse()
 
-            Return Path.Combine(trackData.ToArray())
+            Return Path.Combine(pathParts.ToArray())
 
         End Function
 
@@ -906,54 +906,54 @@ Namespace SourceUtils
                 Case 1 To 99
                     sResult = "." & sExt & segmentNumber.ToString("00")
                 Case 100 To 775
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 100) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 100) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 776 To 1451
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 776) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 776) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 1452 To 2127
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 1452) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 1452) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 2128 To 2803
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 2128) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 2128) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 2804 To 3479
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 2804) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 2804) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 3480 To 4155
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 3480) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 3480) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 4156 To 4831
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 4156) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 4156) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 4832 To 5507
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 4832) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 4832) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 5508 To 6183
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 5508) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 5508) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
                 Case 6184 To 6859
-                    sExt = Convert.ToChar(CInt((segmentNumber - 100) \ 676) + iLowerBound)
-                    sA = Convert.ToChar(CInt((segmentNumber - 6184) \ 26) + 65)
-                    sB = Convert.ToChar(CInt((segmentNumber - 100) Mod 26) + 65)
+                    sExt = Convert.ToChar(((segmentNumber - 100) \ 676) + iLowerBound)
+                    sA = Convert.ToChar(((segmentNumber - 6184) \ 26) + 65)
+                    sB = Convert.ToChar(((segmentNumber - 100) Mod 26) + 65)
                     sResult = "." & sExt & sA & sB
             End Select
 
@@ -1014,7 +1014,7 @@ Namespace SourceUtils
             Dim currentSection As EvfSection = Nothing
             Dim evfHeader2 As Boolean = False
             Dim evfHeader2Alt As Boolean = False
-            Dim imageExt As ImageType = ImageType.Unknown
+            Dim segmentImageType As ImageType = ImageType.Unknown
 
             ' Presets the segment file names for the EvfStream
             currentSegmentFile = firstSegmentFile
@@ -1027,11 +1027,11 @@ Namespace SourceUtils
             ' Get the image type from the file extension
             Select Case ext
                 Case ".e01"
-                    imageExt = ImageType.ExpertWitness
+                    segmentImageType = ImageType.ExpertWitness
                 Case ".s01"
-                    imageExt = ImageType.Smart
+                    segmentImageType = ImageType.Smart
                 Case ".l01"
-                    imageExt = ImageType.LogicalEvidence
+                    segmentImageType = ImageType.LogicalEvidence
             End Select
 
             ' Start with the first segment
@@ -1042,12 +1042,11 @@ Namespace SourceUtils
             ' The chunk tables store the path, section start, section end, first and last chunk and base offset
             chunkTables = New List(Of EvfChunkOffsets)
 
-            hasData = False
             ' Start the file reader, read mode
             Dim r As BinaryReader = New BinaryReader(New FileStream(currentSegmentFile, FileMode.Open, FileAccess.Read, FileShare.Read))
 
             ' Current section type
-            Dim tmpSectionType As EvfSectionType = EvfSectionType.Unknown
+            Dim sectionType As EvfSectionType = EvfSectionType.Unknown
 
             Do
                 sectionStart = r.BaseStream.Position
@@ -1066,9 +1065,9 @@ Namespace SourceUtils
 
                 ' Read the next sections for each segment
                 currentSection = ReadEvfSection(r)
-                tmpSectionType = GetEvfSectionType(currentSection.Name)
+                sectionType = GetEvfSectionType(currentSection.Name)
 
-                Select Case tmpSectionType
+                Select Case sectionType
                     Case EvfSectionType.Header
                         If acquisitionInfo.IsDefault AndAlso Not evfHeader2 Then
                             acquisitionInfo = ReadEvfSectionHeader(r, currentSection.Length)
@@ -1080,21 +1079,20 @@ Namespace SourceUtils
                         End If
                     Case EvfSectionType.Volume
                         If volumeInfo.IsDefault Then
-                            volumeInfo = ReadEvfVolumeSection(r, tmpSectionType)
+                            volumeInfo = ReadEvfVolumeSection(r, sectionType)
                         End If
                     Case EvfSectionType.Disk
                         If volumeInfo.IsDefault Then
-                            volumeInfo = ReadEvfVolumeSection(r, tmpSectionType)
+                            volumeInfo = ReadEvfVolumeSection(r, sectionType)
                         End If
                     Case EvfSectionType.Sectors
                         hasData = True
                     Case EvfSectionType.XDescription
                         xDescriptionText = ReadEvfXDescription(r, CInt(currentSection.Length))
                     Case EvfSectionType.Table, EvfSectionType.Table2
-                        If tmpSectionType <> EvfSectionType.Table2 OrElse Not evfHeader2Alt Then
+                        If sectionType <> EvfSectionType.Table2 OrElse Not evfHeader2Alt Then
                             evfHeader2Alt = True
-                            Dim tableInfo As EVFTable = Nothing
-                            tableInfo = ReadEvfTable(r)
+                            Dim tableInfo As EVFTable = ReadEvfTable(r)
 
                             ' Store information about the section offsets
                             Dim EvfOffsets As New EvfChunkOffsets
@@ -1129,7 +1127,7 @@ Namespace SourceUtils
                         r.Close()
 
                         ' Append the segment number to the file name, in the letter case of the first segment's extension
-                        Dim nextExt As String = GetEVFExtension(segmentNumber + 1, imageExt)
+                        Dim nextExt As String = GetEVFExtension(segmentNumber + 1, segmentImageType)
                         currentSegmentFile = Path.Combine(dirName, fName + If(Path.GetExtension(firstSegmentFile) = ext, nextExt.ToLowerInvariant(), nextExt))
 
                         Try
@@ -1157,7 +1155,7 @@ Namespace SourceUtils
                     Case EvfSectionType.Data
                 End Select
 
-            Loop While (tmpSectionType <> EvfSectionType.Done AndAlso tmpSectionType <> EvfSectionType.Incomplete)
+            Loop While (sectionType <> EvfSectionType.Done AndAlso sectionType <> EvfSectionType.Incomplete)
 
             r.Close()
 
@@ -1349,10 +1347,10 @@ Namespace SourceUtils
                     Case "os"
                         acquisition.OSVersion = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)                         ' OS Version
                     Case "date"
-                        Dim timeSpan As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
-                        If Not String.IsNullOrEmpty(timeSpan) Then
-                            If timeSpan.Contains(" ") Then
-                                acquisition.DateAcquired = CreateDateFromString(timeSpan)
+                        Dim dateText As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
+                        If Not String.IsNullOrEmpty(dateText) Then
+                            If dateText.Contains(" ") Then
+                                acquisition.DateAcquired = CreateDateFromString(dateText)
                             Else
                                 ' unix timespan
                                 Dim unixDate As Long
@@ -1364,10 +1362,10 @@ Namespace SourceUtils
                             End If
                         End If
                     Case "sdate"
-                        Dim timeSpan As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
-                        If Not String.IsNullOrEmpty(timeSpan) Then
-                            If timeSpan.Contains(" ") Then
-                                acquisition.DateSystem = CreateDateFromString(timeSpan)
+                        Dim dateText As String = fileObjectList.FileObjects(0).RecordFileObjects(0).Values(i)
+                        If Not String.IsNullOrEmpty(dateText) Then
+                            If dateText.Contains(" ") Then
+                                acquisition.DateSystem = CreateDateFromString(dateText)
                             Else
                                 ' unix timespan
                                 Dim unixDate As Long
@@ -1618,7 +1616,7 @@ Namespace SourceUtils
                     End If
 
                     ' Number of sub entries of this entry
-                    entry.DataBlocks = fileObjectList.FileObjects(4).RecordFileObjects(i).IndexValue2.Value
+                    entry.SubEntryCount = fileObjectList.FileObjects(4).RecordFileObjects(i).IndexValue2.Value
 
                     index = fileObjectList.FileObjects(4).Fields.FindIndex(Function(field) field = "is_deleted")
                     If index >= 0 Then
@@ -1705,7 +1703,7 @@ Namespace SourceUtils
             Dim childIndex As Integer = index + 1
 
             ' Root
-            For i As Integer = 0 To trackEntries(index).DataBlocks - 1
+            For i As Integer = 0 To trackEntries(index).SubEntryCount - 1
                 If childIndex >= trackEntries.Count Then
                     Exit For
                 End If
@@ -1733,8 +1731,8 @@ Namespace SourceUtils
                 Dim currentIndex As Integer = childIndex
                 childIndex = childIndex + 1
 
-                If track.DataBlocks > 0 Then
-                    pending.Push(New KeyValuePair(Of Integer, Integer)(currentIndex, track.DataBlocks))
+                If track.SubEntryCount > 0 Then
+                    pending.Push(New KeyValuePair(Of Integer, Integer)(currentIndex, track.SubEntryCount))
                 End If
             End While
         End Sub
@@ -1751,8 +1749,7 @@ Namespace SourceUtils
         ' This private routine is called when the read method encounters a new chunk
         Private Sub RefreshDataChunk()
 
-            Dim tempLen As Long
-            Dim compressedValue As Boolean = True
+            Dim storedLength As Long
 
             chunkBuffer = Nothing ' Reset any other uses
 
@@ -1764,36 +1761,36 @@ Namespace SourceUtils
             chunkReader.BaseStream.Seek(start, SeekOrigin.Begin)
 
             ' Get the start and end of this chunk
-            Dim tOffset As Integer = chunkReader.ReadInt32
+            Dim thisChunkOffset As Integer = chunkReader.ReadInt32
             Dim nextChunkOffset As Integer = chunkReader.ReadInt32
 
-            Dim lastCompressed As Boolean = (tOffset >> 31) <> 0
+            Dim isCompressed As Boolean = (thisChunkOffset >> 31) <> 0
 
-            Dim sectionStart As Long = (tOffset And Integer.MaxValue) + chunkTables(currentTableIndex).BaseOffset
+            Dim sectionStart As Long = (thisChunkOffset And Integer.MaxValue) + chunkTables(currentTableIndex).BaseOffset
             Dim sectionNextStart As Long = (nextChunkOffset And Integer.MaxValue) + chunkTables(currentTableIndex).BaseOffset
 
             ' Get chunk length. Only an uncompressed chunk has a checksum after it; a compressed
             ' chunk ends with its zlib stream's own.
             If currentChunkIndex <> chunkTables(currentTableIndex).OffsetEnd Then
-                tempLen = sectionNextStart - sectionStart - If(lastCompressed, 0, 4) ' Don't count checksum
+                storedLength = sectionNextStart - sectionStart - If(isCompressed, 0, 4) ' Don't count checksum
             Else
                 ' Last chunk length is measured as address remainder
-                tempLen = chunkTables(currentTableIndex).SectionEnd - sectionStart - If(lastCompressed, 0, 4)
+                storedLength = chunkTables(currentTableIndex).SectionEnd - sectionStart - If(isCompressed, 0, 4)
             End If
 
             ' Set the stream read start position
             chunkReader.BaseStream.Seek(sectionStart, SeekOrigin.Begin)
 
             ' Read the chunk into the DataBuffer
-            Dim dataBuffer As Byte() = ReadBoundedBytes(chunkReader, tempLen)
+            Dim dataBuffer As Byte() = ReadBoundedBytes(chunkReader, storedLength)
 
-            Select Case lastCompressed
+            Select Case isCompressed
                 Case False
                     ' Data is uncompressed
                     chunkBuffer = dataBuffer
-                Case compressedValue
+                Case True
                     ' Data is compressed
-                    If tempLen = standardChunkSize Then
+                    If storedLength = standardChunkSize Then
                         chunkBuffer = dataBuffer
                         Return
                     End If
@@ -1803,7 +1800,7 @@ Namespace SourceUtils
                         Return
                     End If
 
-                    If tempLen = lastChunkSize Then
+                    If storedLength = lastChunkSize Then
                         chunkBuffer = dataBuffer
                         Return
                     End If
