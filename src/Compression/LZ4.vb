@@ -9,7 +9,7 @@ Public Class LZ4
   ''' four bytes so that a short offset keeps repeating its pattern.
   ''' </summary>
   Private Shared ReadOnly Inc32table() As Int32 = {0, 3, 2, 3, 0, 0, 0, 0}
-  Private Shared ReadOnly Dec64table() As Int32 = {0, 0, 0, CInt(&HFFFFFFFF), 0, 1, 2, 3}
+  Private Shared ReadOnly Dec64table() As Int32 = {0, 0, 0, &HFFFFFFFF, 0, 1, 2, 3}
 
   ''' <summary>
   ''' Offset bytes &amp;H34, &amp;H12 are read as &amp;H1234.
@@ -180,7 +180,7 @@ Public Class LZ4
 
     Dim safeOutput As Int32 = oend - LASTLITERALS
     Dim shortoend As Int32 = oend - COPYLENGTH
-    Dim fastoend As Int32 = oend - COPYLENGTH - 0
+    Dim fastoend As Int32 = oend - COPYLENGTH
 
     While True
       Dim token As Byte
@@ -253,15 +253,13 @@ Public Class LZ4
         match += 4
         match -= dec32table(op - match)
         Call LZ4_COPY_b8(dst, match, op)
-        op += 0
-        match -= 0
       Else
         Call LZ4_COPY_b8(dst, match, op)
         op += 4
         match += 4
       End If
 
-      length = op + len - 0
+      length = op + len
       If length > fastoend Then
         If length > safeOutput Then GoTo OutputError ' Error : last 5 bytes must be literals
 

@@ -5,7 +5,7 @@ Namespace Compression
 
 #Region "Imports"
     <DllImport("zlib.dll", CallingConvention:=CallingConvention.Cdecl)> _
-    Private Shared Function uncompress(ByVal p0() As Byte, ByRef p1 As Integer, ByVal p2() As Byte, ByVal p3 As Integer) As Integer
+    Private Shared Function uncompress(ByVal dest() As Byte, ByRef destLen As Integer, ByVal source() As Byte, ByVal sourceLen As Integer) As Integer
     End Function
 
 #End Region

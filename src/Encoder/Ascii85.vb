@@ -8,8 +8,8 @@ Namespace Encoder
 		Private Const LINE_LENGTH As Integer = 75
 
 		Private _LineLength As Integer = LINE_LENGTH
-		Private _ByteBuffer As Byte()
 		Private _CharBuffer As Byte()
+		Private _ByteBuffer As Byte()
 		Private _ActiveVal As UInteger = 0
 		Private _StrCtr As Integer = 0
 		Private _ZToken As Char = "z"c
@@ -22,10 +22,8 @@ Namespace Encoder
 		'Constructors: 
 		Public Sub New()
 			EnforceMarks = True
-			' _ByteBuffer holds the five digit characters of a group and _CharBuffer its four data
-			' bytes.
-			_ByteBuffer = CType(Array.CreateInstance(GetType(Byte), 5), Byte())
-			_CharBuffer = CType(Array.CreateInstance(GetType(Byte), 4), Byte())
+			_CharBuffer = New Byte(4) {}
+			_ByteBuffer = New Byte(3) {}
 		End Sub
 
 		'Properties: 
@@ -85,12 +83,12 @@ Namespace Encoder
 							Throw New Exception("Invalid encoded string, special encoding token detected in middle of encoded data; possible embedded line-breaks?")
 						End If
 						'Add 5 BinaryNull-Values... 
-						_CharBuffer(0) = 0
-						_CharBuffer(1) = 0
-						_CharBuffer(2) = 0
-						_CharBuffer(3) = 0
+						_ByteBuffer(0) = 0
+						_ByteBuffer(1) = 0
+						_ByteBuffer(2) = 0
+						_ByteBuffer(3) = 0
 						'Add Null-Bytes 
-						bytes.Write(_CharBuffer, 0, _CharBuffer.Length)
+						bytes.Write(_ByteBuffer, 0, _ByteBuffer.Length)
 						'Next 
 						isChar = False
 					Else
@@ -116,11 +114,11 @@ Namespace Encoder
 						'Next 
 						ptr += 1
 						'Check 
-						If (ptr = _ByteBuffer.Length) Then
+						If (ptr = _CharBuffer.Length) Then
 							'Convert Back 
-							Call CopyToCharBuffer()
+							Call CopyToByteBuffer()
 							'Write 
-							bytes.Write(_CharBuffer, 0, _CharBuffer.Length)
+							bytes.Write(_ByteBuffer, 0, _ByteBuffer.Length)
 							'Clear 
 							_ActiveVal = 0
 							ptr = 0
@@ -143,11 +141,11 @@ Namespace Encoder
 					'off those extra bytes...otherwise... 
 					_ActiveVal += _Pow85Values(ptr)
 					'Convert to Bytes 
-					Call CopyToCharBuffer(ptr)
+					Call CopyToByteBuffer(ptr)
 					'Process Values 
 					For ctr As Integer = 0 To (ptr - 1) Step (1)
 						'Write 
-						bytes.WriteByte(_CharBuffer(ctr))
+						bytes.WriteByte(_ByteBuffer(ctr))
 					Next
 				End If
 				'Return Decoded Data 
@@ -164,7 +162,7 @@ Namespace Encoder
 			Dim b As Byte 'Current Byte Value 
 			Call ClearValues()
 			'Return Value 
-			sb = New StringBuilder(CInt(ba.Length * (_ByteBuffer.Length / _CharBuffer.Length)))
+			sb = New StringBuilder(CInt(ba.Length * (_CharBuffer.Length / _ByteBuffer.Length)))
 			_StrCtr = (0)
 			'Append Header 
 			If EnforceMarks Then Call Write(sb, "<~")
@@ -173,7 +171,7 @@ Namespace Encoder
 			'Encode Bytes 
 			For Each b In ba
 				'Set 
-				If (ptr >= (_CharBuffer.Length - 1)) Then
+				If (ptr >= (_ByteBuffer.Length - 1)) Then
 					'Set Last Bytes Value 
 					_ActiveVal = _ActiveVal Or b
 					'Check BinaryNulls 
@@ -208,14 +206,14 @@ Namespace Encoder
 		'Helper Methods 
 		Private Sub ClearValues()
 			'Clear 
-			Array.Clear(_ByteBuffer, 0, _ByteBuffer.Length)
 			Array.Clear(_CharBuffer, 0, _CharBuffer.Length)
+			Array.Clear(_ByteBuffer, 0, _ByteBuffer.Length)
 			_ActiveVal = 0
 			_StrCtr = 0
 		End Sub
 
 		Private Sub SetCharBufferValues(ByVal sb As StringBuilder)
-			Call SetCharBufferValues(_ByteBuffer.Length, sb)
+			Call SetCharBufferValues(_CharBuffer.Length, sb)
 		End Sub
 		'Designed for New Encoding... (this is why we start from the end 
 		'of the charArray and work backwards until we get to the beginning) 
@@ -223,26 +221,26 @@ Namespace Encoder
 		Private Sub SetCharBufferValues(ByVal count As Integer, ByVal sb As StringBuilder)
 			Dim ctr As Integer 'Current Index 
 			'Set 
-			For index As Integer = (_ByteBuffer.Length - 1) To 0 Step (-1)
-				_ByteBuffer(index) = (CByte(((_ActiveVal Mod 85) + 33)))
+			For index As Integer = (_CharBuffer.Length - 1) To 0 Step (-1)
+				_CharBuffer(index) = (CByte(((_ActiveVal Mod 85) + 33)))
 				_ActiveVal = CUInt((_ActiveVal \ 85))
 			Next
 			'Write 
 			For ctr = 0 To (count - 1) Step (1)
 				'Set Value into Byte 
-				Call Write(sb, Chr(_ByteBuffer(ctr)))
+				Call Write(sb, Chr(_CharBuffer(ctr)))
 			Next
 		End Sub
 		'Designed for Decoding... 
 
-		Private Sub CopyToCharBuffer()
-			Call CopyToCharBuffer(_CharBuffer.Length)
+		Private Sub CopyToByteBuffer()
+			Call CopyToByteBuffer(_ByteBuffer.Length)
 		End Sub
 
-		Private Sub CopyToCharBuffer(ByVal count As Integer)
+		Private Sub CopyToByteBuffer(ByVal count As Integer)
 			For ctr As Integer = 0 To (count - 1) Step (1)
 				'Set Values 
-				_CharBuffer(ctr) = ((_ActiveVal >> (24 - (ctr * 8))) And 255UL)
+				_ByteBuffer(ctr) = ((_ActiveVal >> (24 - (ctr * 8))) And 255UL)
 			Next
 		End Sub
 	End Class

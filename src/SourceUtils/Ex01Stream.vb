@@ -186,31 +186,31 @@ Public Class Ex01Stream
  End Property
  Public ReadOnly Property Name As String
   Get
-   If Not String.IsNullOrEmpty(_caseData.Name) Then Return (DirectCast(_caseData.Name.Trim, String))
+   If Not String.IsNullOrEmpty(_caseData.Name) Then Return (_caseData.Name.Trim)
    Return (String.Empty)
   End Get
  End Property
  Public ReadOnly Property Examiner As String
   Get
-   If Not String.IsNullOrEmpty(_caseData.Examiner) Then Return (DirectCast(_caseData.Examiner.Trim, String))
+   If Not String.IsNullOrEmpty(_caseData.Examiner) Then Return (_caseData.Examiner.Trim)
    Return (String.Empty)
   End Get
  End Property
  Public ReadOnly Property Notes As String
   Get
-   If Not String.IsNullOrEmpty(_caseData.Notes) Then Return (DirectCast(_caseData.Notes.Trim, String))
+   If Not String.IsNullOrEmpty(_caseData.Notes) Then Return (_caseData.Notes.Trim)
    Return (String.Empty)
   End Get
  End Property
  Public ReadOnly Property AppVersion As String
   Get
-   If Not String.IsNullOrEmpty(_caseData.AppVersion) Then Return (DirectCast(_caseData.AppVersion.Trim, String))
+   If Not String.IsNullOrEmpty(_caseData.AppVersion) Then Return (_caseData.AppVersion.Trim)
    Return (String.Empty)
   End Get
  End Property
  Public ReadOnly Property OSVersion As String
   Get
-   If Not String.IsNullOrEmpty(_caseData.OSVersion) Then Return (DirectCast(_caseData.OSVersion.Trim, String))
+   If Not String.IsNullOrEmpty(_caseData.OSVersion) Then Return (_caseData.OSVersion.Trim)
    Return (String.Empty)
   End Get
  End Property
@@ -388,25 +388,25 @@ Public Class Ex01Stream
    If _position <> tempPosition Then _position = tempPosition
    _blockPosition = requestedBlockOffset
   Else
-   For lastBlockDataOffsetPosition As Int32 = 0 To _blockDataOffsets.Count - 1
-    If requestedBlockNumber >= _blockDataOffsets(lastBlockDataOffsetPosition).FirstBlock AndAlso requestedBlockNumber <= _blockDataOffsets(lastBlockDataOffsetPosition).LastBlock Then
+   For rangeIndex As Int32 = 0 To _blockDataOffsets.Count - 1
+    If requestedBlockNumber >= _blockDataOffsets(rangeIndex).FirstBlock AndAlso requestedBlockNumber <= _blockDataOffsets(rangeIndex).LastBlock Then
      ' The current segment file might be able to serve the next block.
      ' Check if the segment file has changed. Changes are less likely
      ' to happen than repeated reads. Therefore extensive path string
      ' comparisons should be avoided.
-     If lastBlockDataOffsetPosition <> _blockDataOffsetIndex AndAlso _blockDataOffsets(lastBlockDataOffsetPosition).FilePath <> _blockDataOffsets(_blockDataOffsetIndex).FilePath Then
+     If rangeIndex <> _blockDataOffsetIndex AndAlso _blockDataOffsets(rangeIndex).FilePath <> _blockDataOffsets(_blockDataOffsetIndex).FilePath Then
       _segmentStream.Dispose()
       _segmentStream = Nothing
-      _segmentStream = New FileStream(_blockDataOffsets(lastBlockDataOffsetPosition).FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+      _segmentStream = New FileStream(_blockDataOffsets(rangeIndex).FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
      End If
-     _blockDataOffsetIndex = lastBlockDataOffsetPosition
+     _blockDataOffsetIndex = rangeIndex
      _blockNumber = requestedBlockNumber
      Call ReadCurrentBlock()
      _position = _blockNumber * _blockSize
      _blockPosition = requestedBlockOffset
      Exit For
     End If
-   Next lastBlockDataOffsetPosition
+   Next rangeIndex
   End If
   Return (_position + _blockPosition)
 
@@ -433,18 +433,18 @@ Public Class Ex01Stream
    _blockPosition = lastSize
    Return (_blockData)
   Else
-   For lastBlockDataOffsetPosition As Int32 = 0 To _blockDataOffsets.Count - 1
-    If blockNumber >= _blockDataOffsets(lastBlockDataOffsetPosition).FirstBlock AndAlso blockNumber <= _blockDataOffsets(lastBlockDataOffsetPosition).LastBlock Then
+   For rangeIndex As Int32 = 0 To _blockDataOffsets.Count - 1
+    If blockNumber >= _blockDataOffsets(rangeIndex).FirstBlock AndAlso blockNumber <= _blockDataOffsets(rangeIndex).LastBlock Then
      ' The current segment file might be able to serve the next block.
      ' Check if the segment file has changed. Changes are less likely
      ' to happen than repeated reads. Therefore extensive path string
      ' comparisons should be avoided.
-     If lastBlockDataOffsetPosition <> _blockDataOffsetIndex AndAlso _blockDataOffsets(lastBlockDataOffsetPosition).FilePath <> _blockDataOffsets(_blockDataOffsetIndex).FilePath Then
+     If rangeIndex <> _blockDataOffsetIndex AndAlso _blockDataOffsets(rangeIndex).FilePath <> _blockDataOffsets(_blockDataOffsetIndex).FilePath Then
       _segmentStream.Dispose()
       _segmentStream = Nothing
-      _segmentStream = New FileStream(_blockDataOffsets(lastBlockDataOffsetPosition).FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+      _segmentStream = New FileStream(_blockDataOffsets(rangeIndex).FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
      End If
-     _blockDataOffsetIndex = lastBlockDataOffsetPosition
+     _blockDataOffsetIndex = rangeIndex
      _blockNumber = blockNumber
      Call ReadCurrentBlock()
      Dim finalBlockSize As Int32
@@ -457,7 +457,7 @@ Public Class Ex01Stream
      _blockPosition = finalBlockSize
      Exit For
     End If
-   Next lastBlockDataOffsetPosition
+   Next rangeIndex
    Return (_blockData)
   End If
 
@@ -691,7 +691,6 @@ Public Class Ex01Stream
      End If
     Case LinkTag.SectorTable
      reader.BaseStream.Seek(Convert.ToInt64(recordOffset - record.DataSize), SeekOrigin.Begin)
-     sectorTable = Nothing
      sectorTable = ReadSectorTableHeader(reader)
      blockRange = Nothing
      blockRange.TableOffset = CULng(reader.BaseStream.Position)
@@ -796,7 +795,7 @@ Public Class Ex01Stream
 
   record.Tag = reader.ReadUInt32()
   record.Flags = reader.ReadUInt32()
-  If (record.Flags And 2UL) <> 0UL Then Throw New Exception(String.Format(z.ik(1784647232), _currentSegmentFilePath))
+  If (record.Flags And LinkRecordFlagBits.ENCRYPTED) <> 0 Then Throw New Exception(String.Format(z.ik(1784647232), _currentSegmentFilePath))
   record.Next = reader.ReadUInt64()
   record.DataSize = reader.ReadUInt64()
   record.RecordSize = reader.ReadUInt32()
