@@ -130,8 +130,7 @@ Public Class GuidInformation
         Return ("{" + (Me.guidString.ToUpperInvariant() + "}"))
     End Function
     Private Sub AssignValues(ByVal value As Byte())
-        Dim garbageGuid As Guid = New Guid(value)
-        Me.guidString = garbageGuid.ToString()
+        Me.guidString = New Guid(value).ToString()
         Me.split.Node = String.Empty
 
         ' The top two bits of byte 8 hold the variant. The value 2 (binary 10) is the RFC 4122

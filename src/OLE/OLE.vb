@@ -241,10 +241,8 @@ Namespace OLE
         '''     Retrieves the string representation of the current <see cref="DirectoryEntry">DirectoryEntry</see>.
         ''' </summary>
         Public Overrides Function ToString() As String
-            Dim _Internal = "{0} Name: '{1}' Sector: {2}"
-
             ' Any type other than Stream, including root and invalid entries, is labelled STORAGE.
-            Return String.Format(_Internal, CStr(If(Type = STGType.Stream, "STREAM", "STORAGE")), Name, SectorID)
+            Return String.Format("{0} Name: '{1}' Sector: {2}", If(Type = STGType.Stream, "STREAM", "STORAGE"), Name, SectorID)
         End Function
 
         ''' <summary>
@@ -560,13 +558,11 @@ Namespace OLE
                         _HeadingType = CType(reader.ReadInt32, VarType)
                         Select Case _HeadingType
                             Case VarType.VT_I4
-                                Dim _Value As Int32 = reader.ReadInt32
-                                objects(i) = _Value
+                                objects(i) = reader.ReadInt32
 
                             Case VarType.VT_LPSTR
                                 Dim _Length As Int32 = CheckCount(reader, reader.ReadInt32, 1)
-                                Dim _Value As String = reader.ReadAnsiString(_Length, Me.CodePage)
-                                objects(i) = _Value
+                                objects(i) = reader.ReadAnsiString(_Length, Me.CodePage)
                         End Select
                     Next
                     _PropertyValue.Data = objects
@@ -645,11 +641,9 @@ Namespace OLE
         ''' </summary>
         ''' <returns>System.String representing the current <see cref="PropertySet">PropertySet</see>.</returns>
         Public Overrides Function ToString() As String
-            Dim _Internal = "{{FMTID: {0} Has {{{1}}} Elements."
-
             ' Produces, for example, "{FMTID: <guid> Has {3} Elements." The code page and locale
             ' are not counted.
-            Return String.Format(_Internal, FMTID.ToString(), _Properties.Count)
+            Return String.Format("{{FMTID: {0} Has {{{1}}} Elements.", FMTID.ToString(), _Properties.Count)
         End Function
 
 #End Region

@@ -3,15 +3,12 @@ Imports System.Drawing
 Namespace Serialization
 	Public Class Convert
 		Public Shared Function FromColor(ByVal value As Color) As String
-			Dim bt As Byte
-			Dim joiner As String = "|"
 			Dim a(3) As String
 			a(0) = CStr(value.A)
 			a(1) = CStr(value.R)
 			a(2) = CStr(value.G)
-			bt = value.B
-			a(3) = CStr(bt)
-			Return String.Join(joiner, a)
+			a(3) = CStr(value.B)
+			Return String.Join("|", a)
 		End Function
 
 		''' <summary>

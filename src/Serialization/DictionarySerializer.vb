@@ -121,7 +121,7 @@ Namespace Serialization
 		''' </summary>
 		Public Shared Function Serialize(ByVal dictionary As Dictionary(Of Int32, Object)) As Byte()
 			Dim vl As ValueKind
-			Dim length As Integer
+			Dim kindCode As Integer
 
 			If dictionary Is Nothing OrElse dictionary.Count = 0 Then
 				Return Nothing
@@ -133,16 +133,16 @@ Namespace Serialization
 						' This leading tag is what GetDictionaryType and Deserialize compare
 						' against, so it must stay distinct from the tag the string-key overload
 						' writes.
-						bw.Write(1)
+						bw.Write(CInt(DictionaryType.IntegerKey))
 						bw.Write(dictionary.Count)
 						For Each kvp In dictionary
 							vl = getValueKindFor(kvp.Value)
-							length = CInt(vl)
+							kindCode = CInt(vl)
 							bw.Write(kvp.Key)
 							' The value-kind code goes before each value so readValue knows how
 							' many bytes to read and how to decode them.
-							bw.Write(length)
-							writeValue(bw, kvp.Value, length)
+							bw.Write(kindCode)
+							writeValue(bw, kvp.Value, kindCode)
 						Next
 					End Using
 
@@ -159,7 +159,7 @@ Namespace Serialization
 		''' </summary>
 		Public Shared Function Serialize(ByVal dictionary As Dictionary(Of String, Object)) As Byte()
 			Dim vl As ValueKind
-			Dim length As Integer
+			Dim kindCode As Integer
 
 			If dictionary Is Nothing OrElse dictionary.Count = 0 Then
 				Return Nothing
@@ -168,14 +168,14 @@ Namespace Serialization
 			Try
 				Using ms As New IO.MemoryStream
 					Using bw = New IO.BinaryWriter(ms, System.Text.Encoding.UTF8)
-						bw.Write(2)
+						bw.Write(CInt(DictionaryType.StringKey))
 						bw.Write(dictionary.Count)
 						For Each kvp In dictionary
 							vl = getValueKindFor(kvp.Value)
-							length = CInt(vl)
+							kindCode = CInt(vl)
 							bw.Write(kvp.Key)
-							bw.Write(length)
-							writeValue(bw, kvp.Value, length)
+							bw.Write(kindCode)
+							writeValue(bw, kvp.Value, kindCode)
 						Next
 					End Using
 
@@ -404,7 +404,7 @@ Namespace Serialization
 			Dim arrInt32 As Int32()
 			Dim lst As List(Of Object)
 			Dim kvp As KeyValuePair(Of String, Object)
-			Dim length As Integer
+			Dim kindCode As Integer
 			Dim arrInt64 As Int64()
 			Dim lng As Int64
 			Dim sb As SByte
@@ -416,7 +416,6 @@ Namespace Serialization
 			Dim u32 As UInt32
 			Dim u64 As UInt64
 			Dim dictInt As Dictionary(Of Integer, Object)
-			Dim length2 As Integer
 			Dim kvpInt As KeyValuePair(Of Int32, Object)
 			Dim vl As ValueKind
 
@@ -507,9 +506,9 @@ Namespace Serialization
 					' Each item gets its own kind code, so a list can mix value types and contain
 					' null items.
 					For Each value In lst
-						length = CInt(getValueKindFor(value))
-						bw.Write(length)
-						writeValue(bw, value, length)
+						kindCode = CInt(getValueKindFor(value))
+						bw.Write(kindCode)
+						writeValue(bw, value, kindCode)
 					Next
 				Case ValueKind.VDictionaryStringKey
 					dictStr = CType(value, Dictionary(Of String, Object))
@@ -517,27 +516,27 @@ Namespace Serialization
 					For Each kvp In dictStr
 						' Keys go through the same kind-code path as values, which is what the
 						' VDictionaryStringKey branch of readValue expects.
-						length = CInt(getValueKindFor(kvp.Key))
-						bw.Write(length)
+						kindCode = CInt(getValueKindFor(kvp.Key))
+						bw.Write(kindCode)
 						'Write key as string value
-						writeValue(bw, kvp.Key, length)
+						writeValue(bw, kvp.Key, kindCode)
 
-						length = CInt(getValueKindFor(kvp.Value))
-						bw.Write(length)
-						writeValue(bw, kvp.Value, length)
+						kindCode = CInt(getValueKindFor(kvp.Value))
+						bw.Write(kindCode)
+						writeValue(bw, kvp.Value, kindCode)
 					Next
 				Case ValueKind.VDictionaryIntegerKey
 					dictInt = CType(value, Dictionary(Of Integer, Object))
 					bw.Write(dictInt.Count)
 					For Each kvpInt In dictInt
-						length2 = CInt(getValueKindFor(kvpInt.Key))
-						bw.Write(length2)
+						kindCode = CInt(getValueKindFor(kvpInt.Key))
+						bw.Write(kindCode)
 						'Write key as integer value
-						writeValue(bw, kvpInt.Key, length2)
+						writeValue(bw, kvpInt.Key, kindCode)
 
-						length2 = CInt(getValueKindFor(kvpInt.Value))
-						bw.Write(length2)
-						writeValue(bw, kvpInt.Value, length2)
+						kindCode = CInt(getValueKindFor(kvpInt.Value))
+						bw.Write(kindCode)
+						writeValue(bw, kvpInt.Value, kindCode)
 					Next
 				Case ValueKind.VUnknown
 					Throw New ApplicationException("Serialization value is Unknown!")
