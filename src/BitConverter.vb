@@ -116,7 +116,7 @@ Public Class BitConverter
 
   Public Shared Function SwapNibbles(ByVal value As Byte) As Byte
     ' The low and high halves trade places: &H3C becomes &HC3.
-    Return CByte((value And CInt(&HF)) << 4 Or (value And CInt(&HF0)) >> 4)
+    Return CByte((value And &HF) << 4 Or (value And &HF0) >> 4)
   End Function
 
   ''' <summary>

@@ -937,7 +937,7 @@ Public Class DateConverter
         If (seconds = 0UI) Then Return Date.MinValue
         ' A UInt32 reaches at most 4,294,967,295 seconds, which is 2036-02-07 06:28:15 after this
         ' epoch.
-        If CType(seconds, Int64) > 255611289599 Then Return DateMaximum
+        If seconds > 255611289599 Then Return DateMaximum
 
         ' Perform conversion from seconds to actual .NET DateTime value
         Dim epoch As Date = New Date(1900, 1, 1, 0, 0, 0)

@@ -84,8 +84,6 @@ Namespace Extensions
 
             ' An empty buffer counts as all nulls and returns True. A Nothing buffer throws in the
             ' For Each.
-            Dim originalBufferIsEmpty As Boolean = True
-
             For Each value As Byte In buffer
 
                 If value <> 0 Then
@@ -95,7 +93,7 @@ Namespace Extensions
 
             Next
 
-            Return originalBufferIsEmpty
+            Return True
 
         End Function
 
@@ -124,13 +122,13 @@ Namespace Extensions
             ' Collects every start position of pattern at or after startIndex, overlapping matches
             ' included. For example, {1,1} in {1,1,1} gives 0 and 1.
             Dim positions As List(Of Integer) = New List(Of Integer)
-            Dim index As Integer = bytes.Length
+            Dim length As Integer = bytes.Length
             Dim i As Integer = Array.IndexOf(bytes, pattern(0), startIndex)
 
             ' Candidates stop once fewer than pattern.Length bytes remain, which keeps the
             ' BlockCopy in range. For example, with length 10 and a 3-byte pattern, the last
             ' candidate is 7.
-            While (i >= 0 AndAlso i <= (index - pattern.Length))
+            While (i >= 0 AndAlso i <= (length - pattern.Length))
 
                 Dim temp(pattern.Length - 1) As Byte
                 Buffer.BlockCopy(bytes, i, temp, 0, pattern.Length)

@@ -88,11 +88,11 @@ Public Module DateTimeExtension
 
             ' The Kind of value is not considered, so the result is only Unix time when value is
             ' UTC. For example, 1970-01-02 00:00 gives 86400.
-            Dim unixTime As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
+            Dim epoch As DateTime = New DateTime(1970, 1, 1, 0, 0, 0)
             Dim result As Long = 0
 
             Try
-                Dim timeSpan As TimeSpan = value - unixTime
+                Dim timeSpan As TimeSpan = value - epoch
                 result = CLng(timeSpan.TotalSeconds)
             Catch
 

@@ -22,19 +22,19 @@ Namespace Extensions
             Dim preamble() As Byte = e.GetPreamble
             ' For UTF-8 the preamble is 3 bytes. Bytes that don't start with it, or an encoding
             ' with no preamble, give 0, so every byte is decoded.
-            Dim length1 As Integer = If(bytes.Take(preamble.Length).SequenceEqual(preamble), preamble.Length, 0)
-            Dim length2 As Integer = bytes.Length
+            Dim preambleLength As Integer = If(bytes.Take(preamble.Length).SequenceEqual(preamble), preamble.Length, 0)
+            Dim totalLength As Integer = bytes.Length
 
             ' __ Nothing after preamble
 
-            If length2 <= length1 Then
+            If totalLength <= preambleLength Then
                 Return String.Empty
             End If
 
             ' For example, 10 bytes that start with the UTF-8 preamble leave a 7-byte result.
-            Dim result As Byte() = New Byte(length2 - length1 - 1) {}
+            Dim result As Byte() = New Byte(totalLength - preambleLength - 1) {}
 
-            Array.Copy(bytes, length1, result, 0, length2 - length1)
+            Array.Copy(bytes, preambleLength, result, 0, totalLength - preambleLength)
 
             Return e.GetString(result)
 

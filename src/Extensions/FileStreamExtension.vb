@@ -26,7 +26,7 @@ Namespace Extensions
             ' by fs.Name.
             Dim fileIo As FileInfo = New FileInfo(fs.Name)
 
-            Return CBool((fileIo.Attributes And FileAttributes.SparseFile) = FileAttributes.SparseFile)
+            Return (fileIo.Attributes And FileAttributes.SparseFile) = FileAttributes.SparseFile
 
         End Function
 
@@ -37,7 +37,7 @@ Namespace Extensions
 
             fs.Seek(0, SeekOrigin.Begin)
 
-            Dim bufferSize As Integer = 0
+            Dim offset As Integer = 0
             ' CInt throws OverflowException for files larger than Integer.MaxValue bytes.
             Dim bytesLength As Integer = CInt(fs.Length)
             Dim buffer() As Byte = New Byte(bytesLength - 1) {}
@@ -46,11 +46,11 @@ Namespace Extensions
 
                 ' Read may return fewer bytes than asked for, so the loop continues until the
                 ' whole length is filled.
-                Dim bytesRead As Integer = fs.Read(buffer, bufferSize, bytesLength)
+                Dim bytesRead As Integer = fs.Read(buffer, offset, bytesLength)
                 ' The file ended before its length was filled, for example because it shrank.
                 If bytesRead = 0 Then Throw New EndOfStreamException()
 
-                bufferSize += bytesRead
+                offset += bytesRead
                 bytesLength -= bytesRead
 
             Loop
