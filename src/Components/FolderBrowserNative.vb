@@ -50,10 +50,10 @@ Public Class FolderBrowserNative
 
   Public Function ShowDialog(owner As IWin32Window) As DialogResult
     Dim dwOptions As NativeMethods.FOS
-    Dim path As IntPtr
+    Dim pidl As IntPtr
 
     ' With no owner, the dialog is parented to the calling thread's active window.
-    Dim wparam As IntPtr = If(owner IsNot Nothing,
+    Dim hwndOwner As IntPtr = If(owner IsNot Nothing,
                               owner.Handle,
                               GetActiveWindow())
 
@@ -66,12 +66,12 @@ Public Class FolderBrowserNative
       ' opens at its default location without an error.
       If Not String.IsNullOrEmpty(Me.SelectedPath) Then
         Dim dwAttributes As UInteger = 0
-        If NativeMethods.SHParseDisplayName(Me.SelectedPath, path, dwAttributes) = 0 Then
-          If NativeMethods.SHCreateShellItem(IntPtr.Zero, IntPtr.Zero, path, selectedShellItem) = 0 Then
+        If NativeMethods.SHParseDisplayName(Me.SelectedPath, pidl, dwAttributes) = 0 Then
+          If NativeMethods.SHCreateShellItem(IntPtr.Zero, IntPtr.Zero, pidl, selectedShellItem) = 0 Then
             dialog.SetFolder(selectedShellItem)
           End If
           ' The shell item holds its own copy of the item list, so the parsed one is freed here.
-          Marshal.FreeCoTaskMem(path)
+          Marshal.FreeCoTaskMem(pidl)
         End If
       End If
 
@@ -88,7 +88,7 @@ Public Class FolderBrowserNative
         dialog.SetOptions(dwOptions Or NativeMethods.FOS.FOS_ALLOWMULTISELECT)
       End If
 
-      Dim hr As Integer = dialog.Show(wparam)
+      Dim hr As Integer = dialog.Show(hwndOwner)
 
       ' This HRESULT maps to Cancel and any other failure maps to Abort; in both cases the
       ' selected paths stay unchanged.

@@ -172,8 +172,7 @@ Namespace Configuration
 
     Private Sub DeleteFile(targetPath As String)
       Try
-        Dim _fileToDelete As String = Me.FilePath
-        File.Delete(_fileToDelete)
+        File.Delete(Me.FilePath)
         Me.Initialize()
       Catch
         Throw
@@ -182,7 +181,7 @@ Namespace Configuration
 
     Private Function GetFilePath() As String
       Me._product = String.Format("{0}_v{1}", Assembly.GetEntryAssembly().GetName().Name, Assembly.GetEntryAssembly().GetName().Version.Major)
-      Return Path.Combine(Path.Combine({Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)}), AssemblyInfo.Company, Me._product, "Config.xml")
+      Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), AssemblyInfo.Company, Me._product, "Config.xml")
     End Function
 
     Private Sub CreateFile(targetPath As String)

@@ -23,10 +23,10 @@ Namespace Cryptography
         Private Sbox(255) As Byte
 
         ''' <summary>Key array</summary>
-        Private KeySize() As Byte
+        Private KeyBytes() As Byte
 
         ''' <summary>Key length</summary>
-        Private KeySizeLength As Integer
+        Private KeyBytesLength As Integer
 
         ''' <summary>Check whether object is disposed or not</summary>
         Private disposed As Boolean
@@ -42,11 +42,11 @@ Namespace Cryptography
         ''' </param>
         ''' ---------------------------------------------------------------------------------------
         Public Sub New(ByVal key() As Byte)
-            ' Set the KeySize
-            KeySize = key
+            ' Set the KeyBytes
+            KeyBytes = key
 
-            ' Save the KeySizeLength
-            KeySizeLength = key.Length
+            ' Save the KeyBytesLength
+            KeyBytesLength = key.Length
 
             ' Reinit Sbox
             Sbox = New Byte(255) {}
@@ -117,7 +117,7 @@ Namespace Cryptography
         ''' ---------------------------------------------------------------------------------------
         Public ReadOnly Property Key() As Byte()
             Get
-                Return KeySize
+                Return KeyBytes
             End Get
         End Property
 
@@ -273,12 +273,12 @@ Namespace Cryptography
 
             For i As Integer = 0 To 255
 
-                j = ((j + Sbox(i)) + KeySize(i Mod KeySizeLength)) Mod 256
+                j = ((j + Sbox(i)) + KeyBytes(i Mod KeyBytesLength)) Mod 256
 
-                Dim output As Byte = Sbox(i)
+                Dim tmp As Byte = Sbox(i)
 
                 Sbox(i) = Sbox(j)
-                Sbox(j) = output
+                Sbox(j) = tmp
             Next
 
         End Sub
@@ -345,7 +345,7 @@ Namespace Cryptography
 
                 z = (CInt(Sbox(x)) + Sbox(y)) Mod 256
 
-                output(i) = CByte(input(i) Xor Sbox(z))
+                output(i) = input(i) Xor Sbox(z)
 
             Next
 
@@ -372,7 +372,7 @@ Namespace Cryptography
 
                 If (disposing = True) Then
                     ' Clear buffers
-                    Array.Clear(KeySize, 0, KeySize.Length)
+                    Array.Clear(KeyBytes, 0, KeyBytes.Length)
                     Array.Clear(Sbox, 0, Sbox.Length)
                 End If
 

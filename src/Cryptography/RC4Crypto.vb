@@ -7,7 +7,7 @@ Namespace Cryptography
 #Region "Variables"
     Private ReadOnly myDerivedBytes As Rfc2898DeriveBytes
     Private ReadOnly myDerivedBytesSalt As Byte()
-    Private ReadOnly myCrypt2 As RC4Managed
+    Private ReadOnly myRC4Managed As RC4Managed
     Private mykeySize As Integer
     Private disposed As Boolean
 
@@ -18,7 +18,7 @@ Namespace Cryptography
       Me.mykeySize = keySize
       myDerivedBytesSalt = My.Resources.Salt_4
       myDerivedBytes = New Rfc2898DeriveBytes(password, myDerivedBytesSalt)
-      myCrypt2 = New RC4Managed(myDerivedBytes.GetBytes(Me.mykeySize \ 8))
+      myRC4Managed = New RC4Managed(myDerivedBytes.GetBytes(Me.mykeySize \ 8))
     End Sub
 
 #End Region
@@ -37,17 +37,17 @@ Namespace Cryptography
 
 #Region "Methods"
     Public Function EncryptBytes(buffer() As Byte) As Byte()
-      Return Me.myCrypt2.EncryptBytes(buffer)
+      Return Me.myRC4Managed.EncryptBytes(buffer)
     End Function
 
     Public Function DecryptBytes(buffer() As Byte) As Byte()
-      Return Me.myCrypt2.DecryptBytes(buffer)
+      Return Me.myRC4Managed.DecryptBytes(buffer)
     End Function
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
       If Not Me.disposed Then
         If disposing Then
-          Me.myCrypt2.Dispose()
+          Me.myRC4Managed.Dispose()
           If Not Me.myDerivedBytes Is Nothing Then Me.myDerivedBytes.Dispose()
         End If
       End If

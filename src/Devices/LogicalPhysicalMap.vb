@@ -22,13 +22,13 @@ Namespace Devices
 
         Public Property Physical As Integer
             Get
-                Return Me._physicalNameInxex
+                Return Me._physicalIndex
             End Get
             Set(value As Integer)
-                Me._physicalNameInxex = value
+                Me._physicalIndex = value
             End Set
         End Property
-        Private _physicalNameInxex As Integer
+        Private _physicalIndex As Integer
     End Class
 
 End Namespace

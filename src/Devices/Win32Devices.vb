@@ -23,15 +23,15 @@ Namespace Devices
         ' Walks disk, then partition, then logical disk. A disk without partitions, or a partition
         ' without a logical disk, adds no entry. A volume reached through several partitions gets
         ' one entry per partition.
-        For Each winProfileInfo As ManagementObject In drives
-          Using partitions As ManagementObjectCollection = winProfileInfo.GetRelated("Win32_DiskPartition")
-            For Each related As ManagementObject In partitions
-              Using logicalDisks As ManagementObjectCollection = related.GetRelated("Win32_LogicalDisk")
-                For Each logicalRelated As ManagementObject In logicalDisks
+        For Each disk As ManagementObject In drives
+          Using partitions As ManagementObjectCollection = disk.GetRelated("Win32_DiskPartition")
+            For Each partition As ManagementObject In partitions
+              Using logicalDisks As ManagementObjectCollection = partition.GetRelated("Win32_LogicalDisk")
+                For Each logicalDisk As ManagementObject In logicalDisks
                   Dim map As New LogicalPhysicalMap()
-                  map.Logical = CStr(logicalRelated.Item("Name"))
+                  map.Logical = CStr(logicalDisk.Item("Name"))
                   ' Index is the disk's own WMI Index, read again for every logical disk under it.
-                  map.Physical = CInt(winProfileInfo("Index"))
+                  map.Physical = CInt(disk("Index"))
                   results.Add(map)
                 Next
               End Using

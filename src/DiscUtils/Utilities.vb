@@ -21,11 +21,11 @@ Namespace DiscUtils
 
 		Public Shared Function Ceil(ByVal numerator As Integer, ByVal denominator As Integer) As Integer
 			' Ceiling division for a positive denominator, e.g. Ceil(10, 4) = (10 + 3) \ 4 = 3.
-			Return CInt(((numerator + (denominator - 1)) \ denominator))
+			Return ((numerator + (denominator - 1)) \ denominator)
 		End Function
 
 		Public Shared Function Ceil(ByVal numerator As Long, ByVal denominator As Long) As Long
-			Return CLng(((numerator + (denominator - 1)) \ denominator))
+			Return ((numerator + (denominator - 1)) \ denominator)
 		End Function
 
 		Public Shared Function Log2(ByVal val As Integer) As Integer
