@@ -57,15 +57,15 @@ Public Class DebugHelper
     End Sub
 
     Public Shared Sub DumpBytes(br As BinaryReader, offset As Long, count As Integer, outFile As String)
-        Dim sb As String
+        Dim line As String
 
         ' This reads from count bytes before offset to 4 bytes past it. For example, offset
         ' 100 and count 16 reads bytes 84..103 (20 bytes) and writes "0A 1B ...:100". An
         ' offset smaller than count seeks before the stream start and throws.
         br.BaseStream.Seek(offset - count, SeekOrigin.Begin)
-        sb = (System.BitConverter.ToString(br.ReadBytes(count + 4)).Replace("-"c, " "c)) & ":" & offset
+        line = (System.BitConverter.ToString(br.ReadBytes(count + 4)).Replace("-"c, " "c)) & ":" & offset
         Using writer As StreamWriter = File.AppendText(outFile)
-            writer.WriteLine(sb)
+            writer.WriteLine(line)
         End Using
     End Sub
 
